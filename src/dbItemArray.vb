@@ -1659,7 +1659,7 @@ Public Class dbItemArray
                             Dim lastFound As Object
                             For j = 0 To Count - 1
                                 tlist(j) = -1
-                                Dim v As dbPanel = Item(j)
+                                Dim v As dbPanel = Me.Item(j)
                                 If (v.IsToggle) AndAlso (v.IsToggleActive) AndAlso (v.ToggleBit >= 0) Then
                                     ' tlist is indexed by ToggleBit and holds 1-based slot
                                     ' numbers, so ToggleBit must be in 0..Count-1. If two active
@@ -1772,7 +1772,7 @@ Public Class dbItemArray
                                 If .PinVisible Then
                                     style += 256
                                 End If
-                                HostKB.ShowNumber(item, style, .ResetValue, Item(0).Height, KBAction)
+                                HostKB.ShowNumber(item, style, .ResetValue, Me.Item(0).Height, KBAction)
                             ElseIf (.IsStringEdit) Then
                                 EditItemId = i
                                 If Not .DisallowEmpty Then
@@ -1783,7 +1783,7 @@ Public Class dbItemArray
                                     ' where the data is not yet available
                                     style += 8
                                 End If
-                                HostKB.ShowAlpha(KBAction, style, Item(0).Height)
+                                HostKB.ShowAlpha(KBAction, style, Me.Item(0).Height)
                             End If
                             ' The press is blocked here even when the item is neither a number
                             ' edit nor a string edit.

@@ -15,6 +15,13 @@ Public Class dbPanel
     Public Style As Integer
 
     ''' <summary>
+    ''' Named values for Style; pnlStyleNone draws the title alone, with no value or units
+    ''' </summary>
+    Public Enum pnlStyle
+        pnlStyleNone = 1
+    End Enum
+
+    ''' <summary>
     ''' A mechanism for disabling a panel at runtime
     ''' </summary>
     Public IgnorePress As Object = False

@@ -88,6 +88,7 @@ Public Class pnlScreen
             .Height = 4
         End With
         Controls.Add(txLight)
+        txLight.BringToFront()
         TxTimer.Interval = 200
 
         'recieve light
@@ -99,6 +100,7 @@ Public Class pnlScreen
             .Height = 4
         End With
         Controls.Add(rxLight)
+        rxLight.BringToFront()
         RxTimer.Interval = 200
 
         CurFontD = Me.CurrentAutoScaleDimensions
@@ -166,6 +168,7 @@ Public Class pnlScreen
         'alloc fault screen
         itemFault = New dbPanel(Nothing)
         itemFault.BackColor = Color.Red
+        Controls.Add(itemFault)
         With itemFault
             ' Inset 4 px on each side, giving 1016 x 592; the title is inset another 4 px.
             .Left = 4
@@ -180,7 +183,21 @@ Public Class pnlScreen
             .Visible = False
             .BringToFront()
         End With
-        Controls.Add(itemFault)
+
+        'backlight blanking, hidden until BacklightTimer_Tick; a touch on it wakes the panel
+        With BacklightPanel
+            .Left = 0
+            .Top = 0
+            .Width = 1024
+            .Height = 600
+            .BackColor = Color.Black
+            .Visible = False
+        End With
+        AddHandler BacklightPanel.MouseDown, AddressOf Backlight_MouseDown
+        Controls.Add(BacklightPanel)
+        BacklightTimer.Interval = BACKLIGHT_TIMEOUT
+        KeypressIgnoreTimer.Interval = KEYPRESS_IGNORE_TIMEOUT
+        BacklightTimer.Enabled = True
 
         ' TimerUpdate raises the fault after 10 s without panel data. TimerAck waits 2 s per ack.
         ' TimerKB is the 1.25 s keyboard hide delay.
@@ -675,7 +692,9 @@ ack_processed:
     End Sub
 
     Public Sub BacklightReset(ByVal s As String)
-
+        ' Every touch restarts the blanking countdown.
+        BacklightTimer.Enabled = False
+        BacklightTimer.Enabled = True
     End Sub
 
     Private Sub BacklightTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles BacklightTimer.Tick
