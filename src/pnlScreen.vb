@@ -686,7 +686,7 @@ ack_processed:
             ' Copies from the screen, so any window over the form appears in the image.
             g.CopyFromScreen(New Point(bounds.Left + 3, bounds.Top + 25), Point.Empty, bounds.Size)
             Dim dlgFilePath As String = Environment.GetFolderPath(Environment.SpecialFolder.MyPictures)
-            image.Save(dlgFilePath & "\\" & String.Format("{0:yyyyMMddhhmmss}", DateTime.Now) & ".png", System.Drawing.Imaging.ImageFormat.Png)
+            image.Save(IO.Path.Combine(dlgFilePath, String.Format("{0:yyyyMMddhhmmss}", DateTime.Now) & ".png"), System.Drawing.Imaging.ImageFormat.Png)
         End If
 
     End Sub

@@ -6,7 +6,7 @@ cd "$(dirname "$0")/.."
 dotnet build src -v q -nologo
 dotnet build stubs/Launcher -v q -nologo
 dotnet build stubs/Controller -v q -nologo
-mkdir -p run "$(xdg-user-dir PICTURES 2>/dev/null || echo "$HOME/Pictures")"
+mkdir -p run "$HOME/Pictures"
 gcc -shared -fPIC -O2 -o run/libptyioctl.so stubs/ptyioctl.c -ldl
 gcc -shared -fPIC -O2 -o run/libuser32.so stubs/user32.c
 cd run

@@ -51,7 +51,7 @@ Module Launcher
                 Next
             Catch ex As Exception
                 ' A form or port that closed while it was being looked at is tried again next time.
-                Console.Error.WriteLine(ex.Message)
+                Console.Error.WriteLine(ex.GetBaseException().Message)
             End Try
         Loop
     End Sub
