@@ -1659,6 +1659,8 @@ Public Class dbItemArray
                             Dim lastFound As Object
                             For j = 0 To Count - 1
                                 tlist(j) = -1
+                            Next
+                            For j = 0 To Count - 1
                                 Dim v As dbPanel = Me.Item(j)
                                 If (v.IsToggle) AndAlso (v.IsToggleActive) AndAlso (v.ToggleBit >= 0) Then
                                     ' tlist is indexed by ToggleBit and holds 1-based slot

@@ -16,7 +16,7 @@ Public Class CommsTests
             Assert.Equal("Select Comms Port", ports.Text)
 
             panel.Pick("COM3")
-            Assert.True(panel.WaitSent("<panel><poweron ver=""" & Version & """/></panel>"))
+            Assert.True(panel.WaitSent("<panel><poweron ver=""" & Version & """/></panel>"), panel.Sent)
             Assert.Equal("COM3", ports.Text)
 
             Dim port As SerialPort = Field(panel.Screen, "SerialPort")
@@ -47,7 +47,7 @@ Public Class CommsTests
             Assert.Equal("Good", panel.Items(0).Title.Text)
 
             panel.Show("<panel><item id=""1"" style=""id=@1t""><title>Bad</title></item><crc>1234</crc></panel>")
-            Assert.True(panel.WaitSent("<panel><naknak/></panel>"))
+            Assert.True(panel.WaitSent("<panel><naknak/></panel>"), panel.Sent)
             Assert.Equal("Good", panel.Items(0).Title.Text)
         End Using
     End Sub
@@ -60,7 +60,7 @@ Public Class CommsTests
             panel.Touch(panel.Items(0))
             panel.Key("7")
             panel.Key("ENTER")
-            Assert.True(panel.WaitSent("<value id=""1"">7</value>"))
+            Assert.True(panel.WaitSent("<value id=""1"">7</value>"), panel.Sent)
 
             panel.Show("<panel><ackack/></panel>")
             Assert.Equal(-1, panel.Items.EditItemId)
@@ -109,7 +109,7 @@ Public Class CommsTests
             panel.ClearSent()
             panel.Show("<panel t=""update""></panel>")
             Assert.False(fault.Visible)
-            Assert.True(panel.WaitSent("<poweron ver="))
+            Assert.True(panel.WaitSent("<poweron ver="), panel.Sent)
         End Using
     End Sub
 
@@ -124,11 +124,10 @@ Public Class CommsTests
             Assert.NotEmpty(panel.DebugLines("RX: "))
             Assert.NotEmpty(panel.DebugLines("Decode: "))
 
-            Dim copy As New KeyEventArgs(Keys.Control Or Keys.C)
-            Call GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {copy})
+            KeyDown(list, Keys.Control Or Keys.C)
             Assert.Equal(list.Items.Count, Clipboard.GetText().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Length)
             list.SelectedIndex = 0
-            Call GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {copy})
+            KeyDown(list, Keys.Control Or Keys.C)
             Assert.Equal(list.Items(0) & vbCrLf, Clipboard.GetText())
 
             views.DropDownItems.Cast(Of ToolStripItem).First(Function(i) i.Text = "Normal").PerformClick()

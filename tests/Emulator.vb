@@ -145,6 +145,11 @@ Public Class Emulator
         Pump(50)
     End Sub
 
+    ''' <summary>A key pressed while the control has the focus.</summary>
+    Public Shared Sub KeyDown(ByVal target As Control, ByVal keys As Keys)
+        Call GetType(Control).GetMethod("OnKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, New Object() {New KeyEventArgs(keys)})
+    End Sub
+
     ''' <summary>Clicks the visible button with this text, as the keyboard's and the report's keys are clicked.</summary>
     Public Sub Key(ByVal text As String)
         Dim button As Button = Buttons(Screen).First(Function(b) b.Text = text AndAlso b.Visible AndAlso b.Parent.Visible)
