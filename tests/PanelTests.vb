@@ -32,6 +32,7 @@ Public Class PanelTests
             Assert.True(WindowShown("^Front Panel Emulator \(v" & GetType(pnlScreen).Assembly.GetName().Version.ToString().Replace(".", "\.") & "\)$"))
             program.Kill()
         End Using
+        Directory.Delete(folder, True)
 
         Using panel As New Emulator(pick:=False)
             Assert.StartsWith("Version : 1.", CType(Field(panel.Screen, "lblInfo"), Label).Text)
@@ -57,6 +58,8 @@ Public Class PanelTests
             Assert.True(CType(Field(screen, "lblReboot"), Label).Visible)
             Assert.False(CType(Field(screen, "btnInstall"), Button).Visible)
         End Using
+        Environment.CurrentDirectory = Path.GetTempPath()
+        Directory.Delete(folder, True)
     End Sub
 
     <Fact>
@@ -92,8 +95,8 @@ Public Class PanelTests
         Dim made As Boolean = Not Directory.Exists(device)
         Directory.CreateDirectory(device)
         File.Copy(Exe, Path.Combine(device, "LACT.exe"), True)
+        Dim folder As String = Nothing
         Try
-            Dim folder As String = Nothing
             Using program As Process = Run("\Hard Disk\LACT.exe", folder)
                 File.Copy(Exe, Path.Combine(folder, "\USB Storage\LACT.exe"))
                 Assert.True(program.WaitForExit(15000))
@@ -105,6 +108,8 @@ Public Class PanelTests
                                   Return usb IsNot Nothing
                               End Function))
             usb.Kill()
+            usb.WaitForExit()
+            Directory.Delete(folder, True)
         Finally
             If made Then Directory.Delete(device, True)
         End Try
