@@ -72,9 +72,9 @@ Public Class PageTests
             panel.ShowPage("toggles")
             Dim button As dbPanel = panel.Items(5)
             panel.Touch(button)
-            Assert.True(panel.WaitSent("<panel><press nolog=""true"" id=""6""/></panel>" & vbCrLf), panel.Sent)
             Assert.Equal(Color.White.ToArgb(), button.BackColor.ToArgb())
             Assert.Equal(True, button.IgnorePress)
+            Assert.True(panel.WaitSent("<panel><press nolog=""true"" id=""6""/></panel>" & vbCrLf), panel.Sent)
             Assert.True(Until(Function() button.BackColor = button.Colour, 1000))
             Assert.Equal(False, button.IgnorePress)
 

@@ -129,6 +129,9 @@ Public Class PanelTests
         Directory.CreateDirectory(pictures)
         Dim before As String() = Directory.GetFiles(pictures, "*.png")
         Using panel As New Emulator()
+            ' The copy is taken from the screen: the form stands where all of it is on the screen.
+            panel.Screen.Location = Point.Empty
+            Pump(100)
             KeyDown(panel.Screen, Keys.Control Or Keys.P)
         End Using
         Dim saved As String = Directory.GetFiles(pictures, "*.png").Except(before).Single()
