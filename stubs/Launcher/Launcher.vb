@@ -2,7 +2,8 @@
 ' it holds an internal OnDataReceived that nothing calls. This launcher loads the emulator's exe
 ' given as its first argument, runs its entry point with the other arguments, and on one
 ' background thread raises DataReceived on the open port of each open pnlScreen whenever bytes
-' wait to be read, one call at a time as .NET does.
+' wait to be read, one call at a time as .NET does. When the entry point returns it ends the
+' process, as .NET does whatever its background threads are doing; Mono would wait for them.
 ' It also hands user32.c's stand-in SendMessageW the edit control's WM_VSCROLL, which Mono's
 ' TextBox leaves undone.
 Imports System.IO.Ports
@@ -31,6 +32,7 @@ Module Launcher
         poller.Start()
         SetSendMessageHandler(sendMessage)
         exe.EntryPoint.Invoke(Nothing, New Object() {args.Skip(1).ToArray()})
+        Environment.Exit(0)
     End Sub
 
     Private Sub RaiseDataReceived()
