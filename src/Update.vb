@@ -33,6 +33,7 @@ Public Class Update
     Private Sub btnRun_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRun.Click
         mainPanel = New pnlScreen
         mainPanel.ShowDialog()
+        mainPanel.Dispose()
     End Sub
 
     Private Sub Update_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load

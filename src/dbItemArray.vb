@@ -761,7 +761,7 @@ Public Class dbItemArray
                 pin = InStr(iddetail, "p")
                 If pin = 0 Then
                     pin = InStr(iddetail, "P")
-                    dbItem.PinVisible = True
+                    If pin > 0 Then dbItem.PinVisible = True
                 End If
                 ' An optional digit after p/P sets the pin size to 1..9. Otherwise it is 10.
                 If pin > 0 Then
@@ -1189,10 +1189,12 @@ Public Class dbItemArray
         HostPanel.SuspendLayout()
 
         For i = 0 To Count - 1
-            ' Only owning slots with stored XML are replayed. Covered slots are skipped.
+            ' Only owning slots with stored XML are replayed. Covered slots are skipped. Each owner
+            ' is reset first, as a new page does, so SetItemInfo lays it out and shows it again.
             Dim node = Me(i).xmlItem
             If (node IsNot Nothing) Then
                 If (Me(i).InUse = i) Then
+                    Me(i).Reset()
                     SetItemInfo(i, node)
                 End If
             End If
@@ -1226,6 +1228,7 @@ Public Class dbItemArray
         If nodeAlarmList.Count > 0 Then
             UpdateAlarms(nodeAlarmList(0))
             SetAlarmIndex(0)
+            HostPanel.ResumeLayout()
             Return True
         End If
 
@@ -1242,6 +1245,7 @@ Public Class dbItemArray
             ' update with no hash always applies.
             If nodeHashList.Count > 0 AndAlso panelHash <> nodeHashList(0).InnerText Then
                 ' update not for panel
+                HostPanel.ResumeLayout()
                 Return False
             End If
             isUpdate = True
@@ -1981,9 +1985,14 @@ Public Class dbItemArray
                     Me.AlarmItemsDate(num2) = ""
                 End If
             End If
-            ' Old rows and buttons are removed before rebuilding, so the +3 index offset in
-            ' SetAlarmIndex holds.
+            ' Old rows and buttons are removed and disposed before rebuilding, so the +3 index
+            ' offset in SetAlarmIndex holds.
+            Dim oldControls(AlarmPanel.Controls.Count - 1) As Control
+            AlarmPanel.Controls.CopyTo(oldControls, 0)
             AlarmPanel.Controls.Clear()
+            For Each oldControl As Control In oldControls
+                oldControl.Dispose()
+            Next
 
 
             Dim totalWidth As Integer = 1024 - 8

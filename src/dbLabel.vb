@@ -47,7 +47,8 @@ Public Class dbLabel
         End Select
 
         g.DrawString(Me.Text, Me.Font, brush, r, Me.Format)
-        ' The Graphics from CreateGraphics is disposed on every paint.
+        ' The brush and the Graphics from CreateGraphics are disposed on every paint.
+        brush.Dispose()
         g.Dispose()
     End Sub
 

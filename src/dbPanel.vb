@@ -166,9 +166,10 @@ Public Class dbPanel
 
         IsList = False
         ' Removing the old list panel stops a later InitList from stacking a second panel on top
-        ' of it.
+        ' of it; disposing it frees its labels and buttons.
         If Not ListPanel Is Nothing Then
             Me.Controls.Remove(ListPanel)
+            ListPanel.Dispose()
         End If
         ListPanel = Nothing
         ListButtonUp = Nothing
@@ -514,9 +515,11 @@ Public Class dbPanel
     Public Sub SetQRCode(ByRef data() As Byte, ByVal width As Integer, ByVal ppb As Integer)
         ' A 4-module border goes on every side. For example, width 21 and ppb 4 gives (21 + 8) * 4
         ' = 116 pixels square.
+        If qrBitmap IsNot Nothing Then qrBitmap.Dispose()
         qrBitmap = New Bitmap((width + 8) * ppb, (width + 8) * ppb) '+8 is for margins on all sides
         Dim g As Graphics = Graphics.FromImage(qrBitmap)
-        g.FillRectangle(New SolidBrush(Color.White), 0, 0, qrBitmap.Width, qrBitmap.Height)
+        g.FillRectangle(Brushes.White, 0, 0, qrBitmap.Width, qrBitmap.Height)
+        g.Dispose()
 
         Dim byteIndex As Integer = 0
         Dim bitsWanted As Integer = 0
@@ -577,7 +580,9 @@ Public Class dbPanel
             Dim gaugeWidth As Integer = Me.Width - 2 * margin
             Dim gaugeHeight As Integer = Me.Height - 2 * margin
 
-            e.Graphics.DrawRectangle(New Pen(Color.Black, frameWidth), margin, margin, gaugeWidth, gaugeHeight)
+            Dim framePen As New Pen(Color.Black, frameWidth)
+            e.Graphics.DrawRectangle(framePen, margin, margin, gaugeWidth, gaugeHeight)
+            framePen.Dispose()
 
             gaugeWidth -= 2 * frameWidth
             gaugeHeight -= 2 * frameWidth
@@ -596,10 +601,10 @@ Public Class dbPanel
                 ' frame. A value of 50 then fills 43 pixels, rising from the bottom.
                 length = GetHeight(v, gaugeHeight)
                 barTop = gaugeHeight - length
-                e.Graphics.FillRectangle(New SolidBrush(Color.Green), margin + frameWidth, margin + frameWidth + barTop, gaugeWidth, length)
+                e.Graphics.FillRectangle(Brushes.Green, margin + frameWidth, margin + frameWidth + barTop, gaugeWidth, length)
             Else
                 length = GetHeight(v, gaugeWidth)
-                e.Graphics.FillRectangle(New SolidBrush(Color.Green), margin + frameWidth, margin + frameWidth, length, gaugeHeight)
+                e.Graphics.FillRectangle(Brushes.Green, margin + frameWidth, margin + frameWidth, length, gaugeHeight)
             End If
 
         End If

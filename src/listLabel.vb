@@ -25,5 +25,6 @@ Public Class listLabel
         rect.Offset(0, (Me.Height - size.Height) / 2)
 
         g.DrawString(Me.Text, Me.Font, brush, rect, Me.Format)
+        brush.Dispose()
     End Sub
 End Class

@@ -18,7 +18,7 @@ Public Class liveTextBox
 
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
         Dim g As Drawing.Graphics = e.Graphics
-        Dim r As Drawing.Rectangle = e.ClipRectangle
+        Dim r As Drawing.Rectangle = Me.ClientRectangle
         Dim brush As Drawing.SolidBrush
         Dim size As Drawing.SizeF
 
@@ -35,6 +35,7 @@ Public Class liveTextBox
         End Select
 
         g.DrawString(Me.Text, Me.Font, brush, r, Format)
+        brush.Dispose()
         MyBase.OnPaint(e)
     End Sub
 End Class

@@ -65,10 +65,13 @@ Public Class pnlScreen
 
     Private Sub Panel_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
 
-        ' Restores the backlight and stops both timers so neither ticks after the form closes.
+        ' Restores the backlight and stops the timers so none ticks after the form closes: the
+        ' watchdog and the ack wait would Invoke on the closed form.
         Backlight_On()
         BacklightTimer.Enabled = False
         KeypressIgnoreTimer.Enabled = False
+        TimerUpdate.Enabled = False
+        TimerAck.Enabled = False
     End Sub
 
 
@@ -244,10 +247,11 @@ Public Class pnlScreen
         'can we resend ?
         If s Is Nothing Then
             ' Nothing means resend the last message. RetryCount is kept so TimerAck can count
-            ' attempts; a new message resets it.
+            ' attempts; a new message that needs an ack resets it, and one that needs none (the
+            ' NAK) leaves the message waiting for its ack to be resent.
             s = CStr(txLastMessage)
             Invoke(New dlgAddListItem(AddressOf AddListItem), dbgListBox, "TX RETRY !!")
-        Else
+        ElseIf bNeedAck Then
             txLastMessage = s
             RetryCount = 0
         End If
@@ -329,10 +333,12 @@ Public Class pnlScreen
     End Sub
 
     Private Sub TxTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TxTimer.Tick
+        TxTimer.Enabled = False
         BackColour(txLight, System.Drawing.Color.DarkRed)
     End Sub
 
     Private Sub RxTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles RxTimer.Tick
+        RxTimer.Enabled = False
         BackColour(rxLight, System.Drawing.Color.DarkGreen)
     End Sub
 
@@ -389,7 +395,7 @@ Public Class pnlScreen
 
                 s = Mid(s, p2 + 8)
                 p1 = InStr(s, "<panel")
-                p2 = InStr(s, "</panel>")
+                p2 = InStr(Math.Max(p1, 1), s, "</panel>")
 
                 Invoke(New dlgAddListItem(AddressOf AddListItem), dbgListBox, "Decode_Packet: " & xmlString)
 
@@ -685,8 +691,10 @@ ack_processed:
             Dim g As Graphics = Graphics.FromImage(image)
             ' Copies from the screen, so any window over the form appears in the image.
             g.CopyFromScreen(New Point(bounds.Left + 3, bounds.Top + 25), Point.Empty, bounds.Size)
+            g.Dispose()
             Dim dlgFilePath As String = Environment.GetFolderPath(Environment.SpecialFolder.MyPictures)
             image.Save(IO.Path.Combine(dlgFilePath, String.Format("{0:yyyyMMddhhmmss}", DateTime.Now) & ".png"), System.Drawing.Imaging.ImageFormat.Png)
+            image.Dispose()
         End If
 
     End Sub

@@ -110,6 +110,14 @@ Public Class CommsTests
             panel.Show("<panel t=""update""></panel>")
             Assert.False(fault.Visible)
             Assert.True(panel.WaitSent("<poweron ver="), panel.Sent)
+            ' the page the fault hid is shown again from the items it holds
+            panel.Items.Refresh()
+            Assert.True(panel.Items(0).Visible)
+
+            ' closed, the panel's watchdog ticks no more
+            CType(Field(panel.Screen, "TimerUpdate"), Timer).Interval = 300
+            panel.Screen.Close()
+            Pump(600)
         End Using
     End Sub
 

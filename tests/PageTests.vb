@@ -136,6 +136,10 @@ Public Class PageTests
             Assert.True(up.Enabled)
             panel.Touch(labels(0))
             Assert.True(panel.WaitSent("<panel><press id=""1"" index=""6""/></panel>"), panel.Sent)
+
+            ' the next page frees the rows and their buttons
+            panel.ShowPage("main")
+            Assert.True(rows.IsDisposed)
         End Using
     End Sub
 
@@ -175,6 +179,11 @@ Public Class PageTests
             Dim point As liveTextBox = report.Controls(report.Controls.Count - 2)
             Assert.Equal(New Point(4 + 13 * 13, 2 * 23), point.Location)
             Assert.Equal("12", point.Text)
+            ' a repaint of the lower half alone draws there what a whole repaint does
+            Dim strip As New Rectangle(0, point.Height \ 2, point.Width, point.Height - point.Height \ 2)
+            Dim whole As Bitmap = Painted(point, point.ClientRectangle)
+            Dim half As Bitmap = Painted(point, strip)
+            Assert.True(Enumerable.Range(strip.Top, strip.Height).All(Function(y) Enumerable.Range(0, strip.Width).All(Function(x) whole.GetPixel(x, y) = half.GetPixel(x, y))))
 
             panel.Show("<panel t=""update""><hash>1010</hash><item id=""1""><value>   99</value></item></panel>")
             Assert.Equal("99", point.Text)
@@ -209,6 +218,7 @@ Public Class PageTests
             Assert.True(Until(Function() rows(2).IgnorePress = False, 1000))
 
             panel.Show("<panel><alarms><alarm id=""3"" state=""0"" date=""d"">Pump 1 overload</alarm></alarms></panel>")
+            Assert.True(rows(0).IsDisposed)
             Dim row As dbPanel = alarms.Controls(3)
             Assert.Equal("Pump 1 overload", row.Value.Text)
             Assert.Equal(Color.Green, row.Value.ForeColor)
@@ -250,6 +260,15 @@ Public Class PageTests
             Assert.Equal(Color.Black.ToArgb(), Drawn(panel.Items(0)).GetPixel((1016 - 198) \ 2 + 24, (294 - 198) \ 2 + 24).ToArgb())
         End Using
     End Sub
+
+    Private Function Painted(ByVal box As Control, ByVal clip As Rectangle) As Bitmap
+        Dim image As New Bitmap(box.Width, box.Height)
+        Using g As Graphics = Graphics.FromImage(image)
+            g.SetClip(clip)
+            Call box.GetType().GetMethod("OnPaint", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(box, New Object() {New PaintEventArgs(g, clip)})
+        End Using
+        Return image
+    End Function
 
     Private Function Drawn(ByVal item As dbPanel) As Bitmap
         Dim image As New Bitmap(item.Width, item.Height)
