@@ -68,8 +68,8 @@ Public Class dbItemArray
     Public Enabled = False
     Public IsFatalError = False
 
-    Public Columns = 2
-    Public Rows = 4
+    Public Columns = DEFAULT_NUM_COLUMNS
+    Public Rows = DEFAULT_NUM_ROWS
     Public ColumnWidth = 0
     Public RowHeight = 0
 
@@ -117,15 +117,15 @@ Public Class dbItemArray
             .Multiline = True
             .ScrollBars = ScrollBars.None
             .Visible = False
-            .Font = New Font(FontFamily.GenericMonospace, 16, FontStyle.Bold)
+            .Font = New Font(FontFamily.GenericMonospace, REPORT_FONTSIZE, FontStyle.Bold)
             .BackColor = bgItemDefault
         End With
 
         btnUp = New System.Windows.Forms.Button
         host.Controls.Add(btnUp)
         With btnUp
-            .Width = 64
-            .Height = 64
+            .Width = REPORT_BUTTON_WIDTH
+            .Height = REPORT_BUTTON_HEIGHT
             .Left = HostPanel.Width - 4 - .Width
             .Top = 4
             .Visible = False
@@ -139,8 +139,8 @@ Public Class dbItemArray
         btnDown = New System.Windows.Forms.Button
         host.Controls.Add(btnDown)
         With btnDown
-            .Width = 64
-            .Height = 64
+            .Width = REPORT_BUTTON_WIDTH
+            .Height = REPORT_BUTTON_HEIGHT
             .Left = HostPanel.Width - 4 - .Width
             .Top = HostPanel.Height - 4 - .Height
             .Visible = False
@@ -154,13 +154,13 @@ Public Class dbItemArray
         btnExit = New System.Windows.Forms.Button
         host.Controls.Add(btnExit)
         With btnExit
-            .Width = 64
-            .Height = 64
+            .Width = REPORT_BUTTON_WIDTH
+            .Height = REPORT_BUTTON_HEIGHT
             .Left = HostPanel.Width - 4 - .Width
             .Top = (HostPanel.Height - 4 - .Height) / 2
             .Visible = False
             .Text = "Exit"
-            .Font = New Font("Tahoma", 14, FontStyle.Bold)
+            .Font = New Font("Tahoma", REPORT_BUTTON_FONTSIZE, FontStyle.Bold)
             .BringToFront()
             AddHandler btnExit.Click, AddressOf btnExit_Click
             .FlatStyle = FlatStyle.Flat
@@ -208,21 +208,21 @@ Public Class dbItemArray
         With AlarmPanel
             .Left = 4
             .Top = 4
-            .Width = 1024 - 8
-            .Height = 600 - 8
+            .Width = LCD_WIDTH - 8
+            .Height = LCD_HEIGHT - 8
         End With
         host.Controls.Add(AlarmPanel)
 
         TimerHighlight.Interval = 250
 
-        Columns = 2
-        Rows = 4
+        Columns = DEFAULT_NUM_COLUMNS
+        Rows = DEFAULT_NUM_ROWS
         ' The grid assumes a 1024x600 surface with 4 px gaps. The default 2x4 grid gives
         ' (1024-12)/2 = 506 by (600-20)/4 = 145.
-        ColumnWidth = (1024 - ((Columns + 1) * 4)) / Columns
-        RowHeight = (600 - ((Rows + 1) * 4)) / Rows
+        ColumnWidth = (LCD_WIDTH - ((Columns + 1) * ITEM_SPACING)) / Columns
+        RowHeight = (LCD_HEIGHT - ((Rows + 1) * ITEM_SPACING)) / Rows
 
-        For i = 0 To 63
+        For i = 0 To MAX_NUM_ITEMS - 1
             dbItem = New dbPanel(Me)
             host.Controls.Add(dbItem)
             List.Add(dbItem)
@@ -1057,7 +1057,7 @@ Public Class dbItemArray
             If (nodeChild IsNot Nothing) AndAlso (Not toggled) Then
                 Dim nodePpb, nodeWidth As XmlNode
                 Dim ppb As Integer  ' qrcodelib pixels per image pixel
-                ppb = 4
+                ppb = QRCODE_DEFAULT_PPB
                 nodePpb = nodeChild.Attributes.GetNamedItem("ppb")
                 If nodePpb IsNot Nothing Then
                     TryParse(nodePpb.InnerText, ppb)
@@ -1262,8 +1262,8 @@ Public Class dbItemArray
             'Page bg colour
             bgThisPage = bgPageDefault
 
-            Columns = 2
-            Rows = 4
+            Columns = DEFAULT_NUM_COLUMNS
+            Rows = DEFAULT_NUM_ROWS
             LegacyLayout = True
             DoWholePress = False
             LogWholePress = True
@@ -1279,12 +1279,12 @@ Public Class dbItemArray
             If AlarmPanel IsNot Nothing Then AlarmPanel.Visible = False
 
             ' font sizes
-            fsTitleBig = 32
-            fsTitleSmall = 16
-            fsValueBig = 32
-            fsValueSmall = 24
-            fsUnitsBig = 32
-            fsUnitsSmall = 16
+            fsTitleBig = TITLE_FONTSIZE_BIG
+            fsTitleSmall = TITLE_FONTSIZE_SMALL
+            fsValueBig = VALUE_FONTSIZE_BIG
+            fsValueSmall = VALUE_FONTSIZE_SMALL
+            fsUnitsBig = UNITS_FONTSIZE_BIG
+            fsUnitsSmall = UNITS_FONTSIZE_SMALL
 
             Dim nodeStyle = nodeItem.Attributes.GetNamedItem("style")
 
@@ -1339,8 +1339,8 @@ Public Class dbItemArray
             ' The cells fill a 1024x600 surface with 4 px gaps. For 4x8 the width is (1024-20)/4 =
             ' 251 and the height is (600-36)/8 = 70.5. These fields are untyped, so a fractional
             ' height is kept.
-            ColumnWidth = (1024 - ((Columns + 1) * 4)) / Columns
-            RowHeight = (600 - ((Rows + 1) * 4)) / Rows
+            ColumnWidth = (LCD_WIDTH - ((Columns + 1) * ITEM_SPACING)) / Columns
+            RowHeight = (LCD_HEIGHT - ((Rows + 1) * ITEM_SPACING)) / Rows
 
 
             For j = 0 To Rows - 1
@@ -1348,8 +1348,8 @@ Public Class dbItemArray
                     ' Only the first Columns*Rows slots are repositioned. Slot index is
                     ' row*Columns+column.
                     With Me(j * Columns + i)
-                        .Top = (j * (RowHeight + 4)) + 4
-                        .Left = (i * (ColumnWidth + 4)) + 4
+                        .Top = (j * (RowHeight + ITEM_SPACING)) + ITEM_SPACING
+                        .Left = (i * (ColumnWidth + ITEM_SPACING)) + ITEM_SPACING
                     End With
                 Next
             Next
@@ -1995,13 +1995,13 @@ Public Class dbItemArray
             Next
 
 
-            Dim totalWidth As Integer = 1024 - 8
+            Dim totalWidth As Integer = LCD_WIDTH - 8
             Dim dateWidth As Integer = totalWidth * 0.255
             Dim textWidth As Integer = totalWidth - dateWidth
             ' The list uses eight bands of 596/8 = 74.5 px. Rows are 74-4 = 70 px high at tops 0,
             ' 74, 149, 223 and so on. The date column is 1016*0.255 = 259 px and the text column
             ' 757 px.
-            Dim fullHeight As Double = (((600 - 4)) / 8)
+            Dim fullHeight As Double = (((LCD_HEIGHT - 4)) / 8)
             Dim childHeight As Integer = (Math.Floor(fullHeight) - 4)
             If (num2 > 8) Then
                 num2 = 7
@@ -2035,8 +2035,8 @@ Public Class dbItemArray
             Dim btnUp As New Button
             AlarmPanel.Controls.Add(btnUp)
             With btnUp
-                .Width = 64
-                .Height = 64
+                .Width = REPORT_BUTTON_WIDTH
+                .Height = REPORT_BUTTON_HEIGHT
                 .Text = "é"
                 .Font = New Font("Wingdings", 28, FontStyle.Bold)
                 .Top = 0
@@ -2049,8 +2049,8 @@ Public Class dbItemArray
             Dim btnDown As New Button
             AlarmPanel.Controls.Add(btnDown)
             With btnDown
-                .Width = 64
-                .Height = 64
+                .Width = REPORT_BUTTON_WIDTH
+                .Height = REPORT_BUTTON_HEIGHT
                 .Text = "ê"
                 .Font = New Font("Wingdings", 28, FontStyle.Bold)
                 .Top = AlarmPanel.Height - .Height
@@ -2063,12 +2063,12 @@ Public Class dbItemArray
             Dim btnExit As New Button
             AlarmPanel.Controls.Add(btnExit)
             With btnExit
-                .Width = 64
-                .Height = 64
+                .Width = REPORT_BUTTON_WIDTH
+                .Height = REPORT_BUTTON_HEIGHT
                 .Left = AlarmPanel.Width - 4 - .Width
                 .Top = (AlarmPanel.Height - 4 - .Height) / 2
                 .Text = "Exit"
-                .Font = New Font("Tahoma", 14, FontStyle.Bold)
+                .Font = New Font("Tahoma", REPORT_BUTTON_FONTSIZE, FontStyle.Bold)
                 .BringToFront()
                 AddHandler btnExit.Click, AddressOf btnAlarmExit_Click
                 .FlatStyle = FlatStyle.Flat

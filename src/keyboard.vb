@@ -360,7 +360,7 @@ Public Class KeyBoard
         With kbInputPanel
             .Top = 150
             .Left = 0
-            .Width = 1024
+            .Width = LCD_WIDTH
             .Height = 150
             .Visible = False
             .BackColor = Color.LightGray
@@ -369,7 +369,7 @@ Public Class KeyBoard
         kbInputTitle = New Label
         kbInputPanel.Controls.Add(kbInputTitle)
         With kbInputTitle
-            .Top = 5 : .Left = 10 : .Width = 1024 - (2 * .Left) : .Height = 50
+            .Top = 5 : .Left = 10 : .Width = LCD_WIDTH - (2 * .Left) : .Height = 50
             .Visible = True
             .BackColor = kbInputPanel.BackColor
             .Font = New Font("Tahoma", 24)
@@ -389,7 +389,7 @@ Public Class KeyBoard
         kbInputValue = New Label
         kbInputPanel.Controls.Add(kbInputValue)
         With kbInputValue
-            .Top = 65 : .Left = 300 : .Width = 1024 - 320 : .Height = 80
+            .Top = 65 : .Left = 300 : .Width = LCD_WIDTH - 320 : .Height = 80
             .Visible = True
             .BackColor = Color.WhiteSmoke
             .Font = New Font(FontFamily.GenericMonospace, 45)
@@ -402,7 +402,7 @@ Public Class KeyBoard
         Me.HostForm.Controls.Add(kbAlphaPanel)
         ' Format the panel
         With kbAlphaPanel
-            .Top = 300 : .Left = 0 : .Width = 1024 : .Height = 300
+            .Top = 300 : .Left = 0 : .Width = LCD_WIDTH : .Height = 300
             .Visible = False
             .BackColor = Color.LightGray
         End With
@@ -447,7 +447,7 @@ Public Class KeyBoard
         Me.HostForm.Controls.Add(kbNumberPanel)
         ' Format the panel
         With kbNumberPanel
-            .Top = 300 : .Left = 0 : .Width = 1024 : .Height = 300
+            .Top = 300 : .Left = 0 : .Width = LCD_WIDTH : .Height = 300
             .Visible = False
             .BackColor = Color.LightGray
         End With
@@ -480,7 +480,7 @@ Public Class KeyBoard
         kbMaskPanel = New Panel()
         Me.HostForm.Controls.Add(kbMaskPanel)
         With kbMaskPanel
-            .Top = 0 : .Left = 0 : .Width = 1024 : .Height = 300
+            .Top = 0 : .Left = 0 : .Width = LCD_WIDTH : .Height = 300
             .Visible = False
             .BackColor = Color.LightGray
         End With
@@ -515,7 +515,7 @@ Public Class KeyBoard
 
         Me.SetInputText("")
         With kbInputValue
-            .Top = 60 : .Left = 10 : .Width = 1024 - (2 * .Left) : .Height = 80
+            .Top = 60 : .Left = 10 : .Width = LCD_WIDTH - (2 * .Left) : .Height = 80
             .TextAlign = ContentAlignment.TopRight
             .Font = New Font(FontFamily.GenericMonospace, FONTSIZE_SMALL)
         End With
@@ -569,7 +569,7 @@ Public Class KeyBoard
             kbInputTitle.Visible = False
             kbInputCurrent.Visible = False
             With kbInputValue
-                .Top = 10 : .Left = 10 : .Width = 1024 - (2 * .Left) : .Height = 110
+                .Top = 10 : .Left = 10 : .Width = LCD_WIDTH - (2 * .Left) : .Height = 110
                 .TextAlign = ContentAlignment.TopCenter
                 .Font = New Font(FontFamily.GenericMonospace, FONTSIZE_PINMODE)
             End With
@@ -596,7 +596,7 @@ Public Class KeyBoard
                     ' Places the value label next to the current-value text, ending at 1011.
                     .Left = 307 : .Width = 704
                 Else
-                    .Left = 10 : .Width = 1024 - (2 * .Left)
+                    .Left = 10 : .Width = LCD_WIDTH - (2 * .Left)
                 End If
                 .Height = 80
                 .TextAlign = ContentAlignment.TopRight

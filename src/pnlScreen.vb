@@ -142,8 +142,8 @@ Public Class pnlScreen
             .Left = 0
             ' Starts 4 px down, below the light strip.
             .Top = 0 + 4
-            .Width = 1024
-            .Height = 600
+            .Width = LCD_WIDTH
+            .Height = LCD_HEIGHT
             .SelectionMode = Windows.Forms.SelectionMode.MultiExtended
             .Visible = False
         End With
@@ -159,8 +159,8 @@ Public Class pnlScreen
         With itemPanel
             .Left = 0
             .Top = 0
-            .Width = 1024
-            .Height = 600
+            .Width = LCD_WIDTH
+            .Height = LCD_HEIGHT
             .Visible = True
         End With
         Controls.Add(itemPanel)
@@ -176,8 +176,8 @@ Public Class pnlScreen
             ' Inset 4 px on each side, giving 1016 x 592; the title is inset another 4 px.
             .Left = 4
             .Top = 4
-            .Width = 1024 - 8
-            .Height = 600 - 8
+            .Width = LCD_WIDTH - 8
+            .Height = LCD_HEIGHT - 8
             .Style = dbPanel.pnlStyle.pnlStyleNone
             .Title.SetLayout(4, 4, .Width - 8, .Height - 8, StringAlignment.Center, StringAlignment.Center)
             .Title.Text = "Controller Fault" & vbCrLf & vbCrLf & "Please Report"
@@ -191,8 +191,8 @@ Public Class pnlScreen
         With BacklightPanel
             .Left = 0
             .Top = 0
-            .Width = 1024
-            .Height = 600
+            .Width = LCD_WIDTH
+            .Height = LCD_HEIGHT
             .BackColor = Color.Black
             .Visible = False
         End With
@@ -687,7 +687,7 @@ ack_processed:
 
         If e.Control And e.KeyCode = Keys.P Then
             Dim bounds As Rectangle = Me.Bounds
-            Dim image As New Bitmap(1024, 600)
+            Dim image As New Bitmap(LCD_WIDTH, LCD_HEIGHT)
             Dim g As Graphics = Graphics.FromImage(image)
             ' Copies from the screen, so any window over the form appears in the image.
             g.CopyFromScreen(New Point(bounds.Left + 3, bounds.Top + 25), Point.Empty, bounds.Size)
