@@ -704,31 +704,31 @@ Public Class dbItemArray
                             End If
                         End If
                         If (InStr(iddetail, "t") <> 0) Then
-                            dbItem.Style += 1
+                            dbItem.Style += FLAG_SHOW_TITLE
                         End If
                         If (InStr(iddetail, "n") <> 0) Then
-                            dbItem.Style += 1
+                            dbItem.Style += FLAG_SHOW_TITLE
                         End If
                         If (InStr(iddetail, "i") <> 0) Then
-                            dbItem.Style += 1
+                            dbItem.Style += FLAG_SHOW_TITLE
                         End If
                     Else
                         ' Style is a bitmask: title 1, value 2, units 4. "tv" gives 3, and "vu"
                         ' gives 6. The letters t, n and i each add 1.
                         If (InStr(iddetail, "t") <> 0) Then
-                            dbItem.Style += 1
+                            dbItem.Style += FLAG_SHOW_TITLE
                         End If
                         If (InStr(iddetail, "n") <> 0) Then
-                            dbItem.Style += 1
+                            dbItem.Style += FLAG_SHOW_TITLE
                         End If
                         If (InStr(iddetail, "i") <> 0) Then
-                            dbItem.Style += 1
+                            dbItem.Style += FLAG_SHOW_TITLE
                         End If
                         If (InStr(iddetail, "v") <> 0) Then
-                            dbItem.Style += 2
+                            dbItem.Style += FLAG_SHOW_VALUE
                         End If
                         If (InStr(iddetail, "u") <> 0) Then
-                            dbItem.Style += 4
+                            dbItem.Style += FLAG_SHOW_UNITS
                         End If
                         If (dbItem.Style = 0) Then
                             dbItem.Style = 7
@@ -766,12 +766,12 @@ Public Class dbItemArray
                 ' An optional digit after p/P sets the pin size to 1..9. Otherwise it is 10.
                 If pin > 0 Then
                     dbItem.IsPin = True
-                    dbItem.PinSize = 10
+                    dbItem.PinSize = MAX_LEN_PIN
                     If Len(iddetail) > pin Then
                         Dim pins = Mid(iddetail, pin + 1, 1)
                         Dim pnum As Integer
                         If TryParse(pins, pnum) Then
-                            If (pnum > 0 AndAlso pnum < 10) Then
+                            If (pnum > 0 AndAlso pnum < MAX_LEN_PIN) Then
                                 dbItem.PinSize = pnum
                             End If
                         End If
@@ -1486,30 +1486,30 @@ Public Class dbItemArray
         ' alter content this way (eg set pages keyboard takes over, then user can just type over the functionality)
         If (Not isUpdate) Then
             ' Only the first auto-edit item in slot order opens a keyboard. Its flags are added
-            ' like the click path below, except that the number flag 16 is not added.
+            ' like the click path below, except that FLAG_SHOW_CANCEL is not added.
             For i = 0 To Count - 1
                 Dim dbItem = Me.Item(i)
                 If (dbItem.IsAutoEdit) Then
                     EditItemId = i
                     Dim keyboardstyle = dbItem.Style
                     If (dbItem.BlankEdit) Then
-                        keyboardstyle += 512
+                        keyboardstyle += FLAG_BLANK_EDIT
                     End If
                     If (dbItem.BlankTopEdit) Then
-                        keyboardstyle += 1024
+                        keyboardstyle += FLAG_BLANK_TOP_ROW
                     End If
                     If (dbItem.IsNumberEdit) Then
                         If (dbItem.IsDouble) Then
-                            keyboardstyle += 32
+                            keyboardstyle += FLAG_IS_DOUBLE
                         End If
                         If (dbItem.IsResetToN) Then
-                            keyboardstyle += 64
+                            keyboardstyle += FLAG_DISALLOW_RESETVALUE
                         End If
                         If dbItem.IsPin Then
-                            keyboardstyle += 128
+                            keyboardstyle += FLAG_PIN_MODE
                         End If
                         If dbItem.PinVisible Then
-                            keyboardstyle += 256
+                            keyboardstyle += FLAG_PIN_VISIBLE
                         End If
                         HostKB.ShowNumber(dbItem, keyboardstyle, dbItem.ResetValue, Me.Item(0).Height, KBAction)
                     Else
@@ -1519,7 +1519,7 @@ Public Class dbItemArray
                             ' row is also part of the same page display edit.
                             ' By default, the page code must set a valid value for i, d and s field I/e when displaying rows
                             ' where the data is not yet available
-                            keyboardstyle += 8
+                            keyboardstyle += FLAG_ALLOW_EMPTY
                         End If
                         HostKB.ShowAlpha(KBAction, keyboardstyle, Item(0).Height)
                     End If
@@ -1750,33 +1750,31 @@ Public Class dbItemArray
                         .Units.ForeColor = newFG
                     Else
                         If Not .IsAutoEdit Then
-                            ' Keyboard style is the layout style plus flag bits: 8 allow empty, 16
-                            ' number, 32 double, 64 reset-to-N, 128 pin, 256 pin visible, 512
-                            ' blank edit, 1024 blank top edit. For example, a style 7 double
-                            ' number edit with a pin is 7+16+32+128 = 183.
+                            ' Keyboard style is the layout style plus the FLAG_ bits. For example, a
+                            ' style 7 double number edit with a pin is 7+16+32+128 = 183.
                             Dim style = .Style
                             If (.BlankEdit) Then
-                                style += 512
+                                style += FLAG_BLANK_EDIT
                             End If
                             If (.BlankTopEdit) Then
-                                style += 1024
+                                style += FLAG_BLANK_TOP_ROW
                             End If
                             If (.IsNumberEdit) Then
                                 ' While EditItemId is non-negative, ItemClicked ignores every
                                 ' other press.
                                 EditItemId = i
-                                style += 16
+                                style += FLAG_SHOW_CANCEL
                                 If (.IsDouble) Then
-                                    style += 32
+                                    style += FLAG_IS_DOUBLE
                                 End If
                                 If (.IsResetToN) Then
-                                    style += 64
+                                    style += FLAG_DISALLOW_RESETVALUE
                                 End If
                                 If .IsPin Then
-                                    style += 128
+                                    style += FLAG_PIN_MODE
                                 End If
                                 If .PinVisible Then
-                                    style += 256
+                                    style += FLAG_PIN_VISIBLE
                                 End If
                                 HostKB.ShowNumber(item, style, .ResetValue, Me.Item(0).Height, KBAction)
                             ElseIf (.IsStringEdit) Then
@@ -1787,7 +1785,7 @@ Public Class dbItemArray
                                     ' row is also part of the same page display edit.
                                     ' By default, the page code must set a valid value for i, d and s field I/e when displaying rows
                                     ' where the data is not yet available
-                                    style += 8
+                                    style += FLAG_ALLOW_EMPTY
                                 End If
                                 HostKB.ShowAlpha(KBAction, style, Me.Item(0).Height)
                             End If

@@ -1,9 +1,10 @@
 ''' <summary>
 ''' Touch keyboard drawn onto the host form, with an input strip, a letter keyboard, a number pad
-''' and a mask panel. Flag bits used here: &amp;H8 lets letter input be empty, &amp;H10 shows
-''' Cancel, &amp;H20 shows the period and parses as Double, &amp;H40 rejects the reset value and
-''' hides the current value, &amp;H80 is PIN mode, &amp;H100 with &amp;H80 turns masking off,
-''' &amp;H200 hides the title, and &amp;H400 masks the whole top area.
+''' and a mask panel. Flag bits used here: FLAG_ALLOW_EMPTY lets letter input be empty,
+''' FLAG_SHOW_CANCEL shows Cancel, FLAG_IS_DOUBLE shows the period and parses as Double,
+''' FLAG_DISALLOW_RESETVALUE rejects the reset value and hides the current value, FLAG_PIN_MODE
+''' is PIN mode, FLAG_PIN_VISIBLE with it turns masking off, FLAG_BLANK_EDIT hides the title, and
+''' FLAG_BLANK_TOP_ROW masks the whole top area.
 ''' </summary>
 Public Class KeyBoard
     Inherits System.Collections.CollectionBase
@@ -169,13 +170,13 @@ Public Class KeyBoard
                 Exit Sub
             Case Else
                 ' make sure we don't go crazy people
-                If x < 25 Then
+                If x < MAX_LEN_ALPHA Then
                     Me.SetInputText(Me.GetInputText() & b.Text)
                 End If
         End Select
 
-        ' With &H8 clear, empty input keeps Enter disabled.
-        If (optFlags And &H8) = 0 And (Len(kbInputValue.Text) = 0) Then
+        ' With FLAG_ALLOW_EMPTY clear, empty input keeps Enter disabled.
+        If (optFlags And FLAG_ALLOW_EMPTY) = 0 And (Len(kbInputValue.Text) = 0) Then
             btnEnterAlpha.Enabled = False
         Else
             btnEnterAlpha.Enabled = True
@@ -213,7 +214,7 @@ Public Class KeyBoard
                 If x > 0 Then
                     Me.SetInputText(Left(Me.GetInputText(), x - 1))
                 End If
-                If (optFlags And &H80) > 0 Then
+                If (optFlags And FLAG_PIN_MODE) > 0 Then
                     For n = 0 To keyNumberArray.Length - 1
                         Dim code = keyNumberArray(n)
                         If IsNumeric(code.textUpper) Then
@@ -242,7 +243,7 @@ Public Class KeyBoard
                 Exit Sub
             Case Else
                 Dim okToPrint As Boolean = True
-                If (optFlags And &H80) > 0 Then ' if PIN keyboard
+                If (optFlags And FLAG_PIN_MODE) > 0 Then ' if PIN keyboard
                     ' When the last allowed digit is being typed, all digit keys are disabled
                     ' first. DEL turns them back on.
                     If x = maxPinSize Then
@@ -255,9 +256,9 @@ Public Class KeyBoard
                             End If
                         Next
                     End If
-                ElseIf (optFlags And &H20) = 0 And x >= 10 And Not btnEnterNumeric.Enabled Then
+                ElseIf (optFlags And FLAG_IS_DOUBLE) = 0 And x >= 10 And Not btnEnterNumeric.Enabled Then
                     okToPrint = False
-                ElseIf x = 18 Then ' no-one gets to input more than 18 numbers.
+                ElseIf x = MAX_LEN_NUMBER Then ' no-one gets to input more than 18 numbers.
                     okToPrint = False
                 End If
                 If okToPrint Then
@@ -268,21 +269,21 @@ Public Class KeyBoard
         Dim enabled = False
         ' Enable buttons if min/max is satisfied
         Try
-            If (optFlags And &H20) > 0 Then
+            If (optFlags And FLAG_IS_DOUBLE) > 0 Then
                 Dim wNumVal = Double.Parse(kbInputValue.Text)
-                If (optFlags And &H40) > 0 AndAlso wNumVal = resetValue Then
+                If (optFlags And FLAG_DISALLOW_RESETVALUE) > 0 AndAlso wNumVal = resetValue Then
                     Exit Try
                 End If
-            ElseIf (optFlags And &H80) > 0 Then ' check pin length not 0 or less than custom length (or max when custom length is 10)
+            ElseIf (optFlags And FLAG_PIN_MODE) > 0 Then ' check pin length not 0 or less than custom length (or max when custom length is 10)
                 ' An empty PIN is never accepted. Below 10, the PIN must be exactly maxPinSize
                 ' long; at 10 or more, any non-empty length is accepted.
                 If (kbInputValue.Text.Length = 0) _
-                        Or (maxPinSize < 10 And kbInputValue.Text.Length <> maxPinSize) Then
+                        Or (maxPinSize < MAX_LEN_PIN And kbInputValue.Text.Length <> maxPinSize) Then
                     Exit Try
                 End If
             Else
                 Dim vLocal = Integer.Parse(kbInputValue.Text)
-                If (optFlags And &H40) > 0 AndAlso vLocal = resetValue Then
+                If (optFlags And FLAG_DISALLOW_RESETVALUE) > 0 AndAlso vLocal = resetValue Then
                     Exit Try
                 End If
             End If
@@ -527,9 +528,9 @@ Public Class KeyBoard
         kbInputPanel.Visible = True
 
         kbAlphaPanel.Visible = True
-        ' &H400 masks from the top. Otherwise the mask starts 8 px below a row shorter than 150
-        ' px, and no mask is shown for taller rows.
-        If (flags And &H400) > 0 Then
+        ' FLAG_BLANK_TOP_ROW masks from the top. Otherwise the mask starts 8 px below a row
+        ' shorter than 150 px, and no mask is shown for taller rows.
+        If (flags And FLAG_BLANK_TOP_ROW) > 0 Then
             kbMaskPanel.Top = 0 : kbMaskPanel.Visible = True
         Else
             If rowHeight < 150 Then
@@ -540,8 +541,8 @@ Public Class KeyBoard
         btnEnterAlpha.Text = "ENTER"
         btnEnterAlpha.BackColor = Color.LightGray
         btnEnterAlpha.Enabled = True
-        ' Empty input is only valid with &H8, so Enter starts disabled otherwise.
-        If (flags And &H8) = 0 Then
+        ' Empty input is only valid with FLAG_ALLOW_EMPTY, so Enter starts disabled otherwise.
+        If (flags And FLAG_ALLOW_EMPTY) = 0 Then
             btnEnterAlpha.Enabled = False
         End If
 
@@ -565,7 +566,7 @@ Public Class KeyBoard
         ' space so the title stays on one line.
         kbInputTitle.Text = item.Title.Text.Replace("&", "&&")
         kbInputTitle.Text = kbInputTitle.Text.Replace(ChrW(13) & ChrW(10), " ")
-        If (flags And &H80) > 0 Then
+        If (flags And FLAG_PIN_MODE) > 0 Then
             kbInputTitle.Visible = False
             kbInputCurrent.Visible = False
             With kbInputValue
@@ -579,12 +580,12 @@ Public Class KeyBoard
         Else
             ' SET CURRENT VALUE UNLESS FLAG IS SET
             Dim currentInfoVisible As Boolean = False
-            If (flags And 512) > 0 Then
+            If (flags And FLAG_BLANK_EDIT) > 0 Then
                 kbInputTitle.Visible = False
             Else
                 kbInputTitle.Visible = True
-                ' Under &H40, the current value is not shown.
-                If (flags And &H40) = 0 Then
+                ' Under FLAG_DISALLOW_RESETVALUE, the current value is not shown.
+                If (flags And FLAG_DISALLOW_RESETVALUE) = 0 Then
                     kbInputCurrent.Text = "Current value" & vbCrLf & item.Value.Text.Replace("&", "&&") & " " & item.Units.Text.Replace("&", "&&")
                     currentInfoVisible = True
                 End If
@@ -609,7 +610,7 @@ Public Class KeyBoard
         wasCancelled = False
         kbInputPanel.Visible = True
         kbNumberPanel.Visible = True
-        If (flags And &H400) > 0 Then
+        If (flags And FLAG_BLANK_TOP_ROW) > 0 Then
             kbMaskPanel.Top = 0 : kbMaskPanel.Visible = True
         Else
             If rowHeight < 150 Then
@@ -627,13 +628,13 @@ Public Class KeyBoard
         btnEnterNumeric.Enabled = False
         isSending = False
 
-        If (flags And 16) > 0 Then
+        If (flags And FLAG_SHOW_CANCEL) > 0 Then
             btnCancelNumeric.Visible = True
         Else
             btnCancelNumeric.Visible = False
         End If
 
-        If (flags And 32) > 0 Then
+        If (flags And FLAG_IS_DOUBLE) > 0 Then
             btnPeriodNumeric.Visible = True
         Else
             btnPeriodNumeric.Visible = False
@@ -659,18 +660,19 @@ Public Class KeyBoard
     Public Function SetInputText(ByVal s As String) As Boolean
         Dim limit As Integer
         If (kbMode = kbModeTypes.KBMODE_NUMBERPAD) > 0 Then
-            limit = 18 ' No-one gets to input more than 18 numbers.
+            limit = MAX_LEN_NUMBER ' No-one gets to input more than 18 numbers.
         Else
             ' There is a limitation in XML on 7260s and 7060s greater than 25 chars
             ' if special characters are used
-            limit = 25
+            limit = MAX_LEN_ALPHA
         End If
         ' Text of limit length or more is refused and False is returned. The period key relies on
         ' this result to know whether "." went in.
         If s.Length < limit Then
-            ' Masking needs &H80 set and &H100 clear. The real digits go to inputPinText, and the
-            ' label gets one "*" per digit, so label length still equals the PIN length.
-            If (optFlags And &H180) = &H80 Then
+            ' Masking needs FLAG_PIN_MODE set and FLAG_PIN_VISIBLE clear. The real digits go to
+            ' inputPinText, and the label gets one "*" per digit, so label length still equals the
+            ' PIN length.
+            If (optFlags And (FLAG_PIN_MODE Or FLAG_PIN_VISIBLE)) = FLAG_PIN_MODE Then
                 inputPinText = s
                 kbInputValue.Text = StrDup(s.Length, "*")
             Else
@@ -684,7 +686,7 @@ Public Class KeyBoard
     Public Function GetInputText(Optional ByVal getXML As Boolean = False) As String
 
         Dim s As String
-        If (optFlags And &H180) = &H80 Then
+        If (optFlags And (FLAG_PIN_MODE Or FLAG_PIN_VISIBLE)) = FLAG_PIN_MODE Then
             s = inputPinText
         Else
             s = kbInputValue.Text
