@@ -255,7 +255,7 @@ Public Class dbItemArray
 
         ' Only style 101 (toggle state b) is re-decoded as a toggle on update. Every other style,
         ' including 100, takes the plain title/value/units path.
-        If (dbItem.Style > 100) Then
+        If (dbItem.Style > TOGGLE_STYLE_A) Then
             nodeTitle = GetChildByName(nodeUpdate, "title")
             nodeValue = GetChildByName(nodeUpdate, "value")
             nodeUnits = GetChildByName(nodeUpdate, "units")
@@ -379,7 +379,7 @@ Public Class dbItemArray
                                     Case "3"
                                         If current <> String.Empty Then dbItem.Units.Text = current
                                 End Select
-                                dbItem.Style = 100
+                                dbItem.Style = TOGGLE_STYLE_A
                                 SetToggleInfo = True
                                 anyChanges = True
                             Case "b"
@@ -392,7 +392,7 @@ Public Class dbItemArray
                                     Case "3"
                                         If current <> String.Empty Then dbItem.Units.Text = current
                                 End Select
-                                dbItem.Style = 101
+                                dbItem.Style = TOGGLE_STYLE_B
                                 SetToggleInfo = True
                                 anyChanges = True
                         End Select
@@ -1044,7 +1044,7 @@ Public Class dbItemArray
             dbItem.InitList(listitems, listitemsid, instyle, listfgdefault, listbgdefault, listfghigh, listbghigh, objectInUse)
         End If
 
-        If dbItem.Style < 100 Then
+        If dbItem.Style < TOGGLE_STYLE_START Then
             If (nodeTitle IsNot Nothing) AndAlso (Not toggled) Then titleText = ConvertPipeToCrLf(nodeTitle.InnerText)
             If (nodeValue IsNot Nothing) AndAlso (Not toggled) Then valueText = ConvertPipeToCrLf(nodeValue.InnerText)
             If (nodeUnits IsNot Nothing) AndAlso (Not toggled) Then unitsText = ConvertPipeToCrLf(nodeUnits.InnerText)
@@ -1116,7 +1116,7 @@ Public Class dbItemArray
                                        (dbItem.Width * 0.6) - BASE_MARGINS, dbItem.Height, _
                                        StringAlignment.Far, StringAlignment.Center)
                 dbItem.Units.SetLayout((dbItem.Width * 0.6) + BASE_MARGINS, BASE_MARGINS, _
-                                       (dbItem.Width * 0.2) - BASE_MARGINS, dbItem.Height, _
+                                       (dbItem.Width * UNITS_WIDTH) - BASE_MARGINS, dbItem.Height, _
                                        StringAlignment.Near, StringAlignment.Center)
             ' Title takes the top 40% of the height. Value (right-aligned, 80% width) and units
             ' (20%) share the lower 60%. A 145 px cell gives bands of 58 and 87 px.
@@ -1128,30 +1128,30 @@ Public Class dbItemArray
                                        (dbItem.Width * 0.8) - BASE_MARGINS, dbItem.Height * 0.6, _
                                        StringAlignment.Far, StringAlignment.Center)
                 dbItem.Units.SetLayout((dbItem.Width * 0.8) + BASE_MARGINS, BASE_MARGINS + (dbItem.Height * 0.4), _
-                                       (dbItem.Width * 0.2) - BASE_MARGINS, dbItem.Height * 0.6, _
+                                       (dbItem.Width * UNITS_WIDTH) - BASE_MARGINS, dbItem.Height * 0.6, _
                                        StringAlignment.Near, StringAlignment.Center)
             ' The title fills the left 30%, and the value and units stack in the right 70%.
-            Case 100
-                dbItem.Title.SetLayout(BASE_MARGINS + (dbItem.Width * 0), BASE_MARGINS + (dbItem.Height * 0), _
-                                       (dbItem.Width * 0.3) - BASE_MARGINS, (dbItem.Height * 1) - BASE_MARGINS, _
+            Case TOGGLE_STYLE_A
+                dbItem.Title.SetLayout(BASE_MARGINS + (dbItem.Width * TOGGLE_A1_LEFT), BASE_MARGINS + (dbItem.Height * TOGGLE_A1_TOP), _
+                                       (dbItem.Width * TOGGLE_A1_WIDTH) - BASE_MARGINS, (dbItem.Height * TOGGLE_A1_HEIGHT) - BASE_MARGINS, _
                                        StringAlignment.Center, StringAlignment.Center)
-                dbItem.Value.SetLayout(BASE_MARGINS + (dbItem.Width * 0.3), BASE_MARGINS + (dbItem.Height * 0), _
-                                       (dbItem.Width * 0.7) - BASE_MARGINS, (dbItem.Height * 0.5) - BASE_MARGINS, _
+                dbItem.Value.SetLayout(BASE_MARGINS + (dbItem.Width * TOGGLE_A2_LEFT), BASE_MARGINS + (dbItem.Height * TOGGLE_A2_TOP), _
+                                       (dbItem.Width * TOGGLE_A2_WIDTH) - BASE_MARGINS, (dbItem.Height * TOGGLE_A2_HEIGHT) - BASE_MARGINS, _
                                        StringAlignment.Center, StringAlignment.Center)
-                dbItem.Units.SetLayout(BASE_MARGINS + (dbItem.Width * 0.3), BASE_MARGINS + (dbItem.Height * 0.5), _
-                                      (dbItem.Width * 0.7) - BASE_MARGINS, (dbItem.Height * 0.5) - BASE_MARGINS, _
+                dbItem.Units.SetLayout(BASE_MARGINS + (dbItem.Width * TOGGLE_A3_LEFT), BASE_MARGINS + (dbItem.Height * TOGGLE_A3_TOP), _
+                                      (dbItem.Width * TOGGLE_A3_WIDTH) - BASE_MARGINS, (dbItem.Height * TOGGLE_A3_HEIGHT) - BASE_MARGINS, _
                                       StringAlignment.Center, StringAlignment.Center)
             ' The title fills the top half, and the value (40%) and units (60%) split the bottom
             ' half.
-            Case 101
-                dbItem.Title.SetLayout(BASE_MARGINS + (dbItem.Width * 0), BASE_MARGINS + (dbItem.Height * 0), _
-                                       (dbItem.Width * 1) - BASE_MARGINS, (dbItem.Height * 0.5) - BASE_MARGINS, _
+            Case TOGGLE_STYLE_B
+                dbItem.Title.SetLayout(BASE_MARGINS + (dbItem.Width * TOGGLE_B1_LEFT), BASE_MARGINS + (dbItem.Height * TOGGLE_B1_TOP), _
+                                       (dbItem.Width * TOGGLE_B1_WIDTH) - BASE_MARGINS, (dbItem.Height * TOGGLE_B1_HEIGHT) - BASE_MARGINS, _
                                        StringAlignment.Center, StringAlignment.Center)
-                dbItem.Value.SetLayout(BASE_MARGINS + (dbItem.Width * 0), BASE_MARGINS + (dbItem.Height * 0.5), _
-                                       (dbItem.Width * 0.4) - BASE_MARGINS, (dbItem.Height * 0.5) - BASE_MARGINS, _
+                dbItem.Value.SetLayout(BASE_MARGINS + (dbItem.Width * TOGGLE_B2_LEFT), BASE_MARGINS + (dbItem.Height * TOGGLE_B2_TOP), _
+                                       (dbItem.Width * TOGGLE_B2_WIDTH) - BASE_MARGINS, (dbItem.Height * TOGGLE_B2_HEIGHT) - BASE_MARGINS, _
                                        StringAlignment.Center, StringAlignment.Center)
-                dbItem.Units.SetLayout(BASE_MARGINS + (dbItem.Width * 0.4), BASE_MARGINS + (dbItem.Height * 0.5), _
-                                      (dbItem.Width * 0.6) - BASE_MARGINS, (dbItem.Height * 0.5) - BASE_MARGINS, _
+                dbItem.Units.SetLayout(BASE_MARGINS + (dbItem.Width * TOGGLE_B3_LEFT), BASE_MARGINS + (dbItem.Height * TOGGLE_B3_TOP), _
+                                      (dbItem.Width * TOGGLE_B3_WIDTH) - BASE_MARGINS, (dbItem.Height * TOGGLE_B3_HEIGHT) - BASE_MARGINS, _
                                       StringAlignment.Center, StringAlignment.Center)
         End Select
 

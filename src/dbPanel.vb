@@ -623,7 +623,7 @@ Public Class dbPanel
 
         'draw title if any
         Select Case Style
-            Case 1, 3, 5, 7, 100, 101
+            Case 1, 3, 5, 7, TOGGLE_STYLE_A, TOGGLE_STYLE_B
 
                 Title.Draw()
 
@@ -631,7 +631,7 @@ Public Class dbPanel
 
         'draw value if any
         Select Case Style
-            Case 2, 3, 6, 7, 100, 101
+            Case 2, 3, 6, 7, TOGGLE_STYLE_A, TOGGLE_STYLE_B
 
                 Value.Draw()
 
@@ -639,7 +639,7 @@ Public Class dbPanel
 
         'draw units if any
         Select Case Style
-            Case 4, 5, 6, 7, 100, 101
+            Case 4, 5, 6, 7, TOGGLE_STYLE_A, TOGGLE_STYLE_B
 
                 Units.Draw()
 
