@@ -1632,7 +1632,7 @@ Public Class dbItemArray
                 If alarmId = AlarmItemsId(i) Then
                     ' only connect action if state is set or cleared
                     Dim alarmState As Integer = AlarmItemsState(i)
-                    If alarmState = 2 OrElse alarmState = 3 Then
+                    If alarmState = ALARM_STATE_UNACC OrElse alarmState = ALARM_STATE_SET_UNACC Then
                         Exit For
                     Else
                         Exit Sub
@@ -1886,8 +1886,8 @@ Public Class dbItemArray
             Dim length As Integer = AlarmItemsText.Length
             Dim count2 As Integer = length
             ' At most eight rows are filled per page. Entries past the list end are hidden.
-            If count2 > 8 Then
-                count2 = 8
+            If count2 > ALARMS_PER_PAGE Then
+                count2 = ALARMS_PER_PAGE
             End If
             For count = 0 To count2 - 1
                 ' Rows start at control index 3 because UpdateAlarms pushes each row to the back
@@ -1907,13 +1907,13 @@ Public Class dbItemArray
                     ' which uses its own colour. State 1 is set, and every other state counts as
                     ' clear.
                     Select Case AlarmItemsState(ty2)
-                        Case 2, 3
-                            If AlarmItemsId(ty2) = -1 Then
+                        Case ALARM_STATE_UNACC, ALARM_STATE_SET_UNACC
+                            If AlarmItemsId(ty2) = ALARM_STATE_ACCEPT_ALL Then
                                 stateFG = Globals.ALARM_STATE_ACCEPT_ALL_FGCOL
                             Else
                                 stateFG = Globals.ALARM_STATE_UNACC_FGCOL
                             End If
-                        Case 1
+                        Case ALARM_STATE_SET
                             stateFG = Globals.ALARM_STATE_SET_FGCOL
                         Case Else
                             stateFG = Globals.ALARM_STATE_CLEAR_FGCOL
@@ -1939,7 +1939,7 @@ Public Class dbItemArray
             If (alarmnodes.Count = 0) Then
                 Me.AlarmItemsText = New String(0) {"No active alarms"}
                 Me.AlarmItemsId = New Integer(0) {-1}
-                Me.AlarmItemsState = New Integer(0) {0}
+                Me.AlarmItemsState = New Integer(0) {ALARM_STATE_CLEAR}
                 Me.AlarmItemsDate = New String(0) {""}
                 num2 = 0
             Else
@@ -1961,9 +1961,9 @@ Public Class dbItemArray
                     End If
                     Dim alarmsValueState As XmlNode = alarmItem.Attributes.GetNamedItem("state")
                     If Not Globals.TryParse(alarmsValueState.InnerText, Me.AlarmItemsState(num)) Then
-                        Me.AlarmItemsState(num) = 0
+                        Me.AlarmItemsState(num) = ALARM_STATE_CLEAR
                     End If
-                    If Me.AlarmItemsState(num) = 2 Or Me.AlarmItemsState(num) = 3 Then
+                    If Me.AlarmItemsState(num) = ALARM_STATE_UNACC Or Me.AlarmItemsState(num) = ALARM_STATE_SET_UNACC Then
                         acceptCount += 1
                     End If
                     Dim alarmsValueDate As XmlNode = alarmItem.Attributes.GetNamedItem("date")
@@ -1978,8 +1978,8 @@ Public Class dbItemArray
                     ReDim Preserve Me.AlarmItemsState(num2)
                     ReDim Preserve Me.AlarmItemsDate(num2)
                     Me.AlarmItemsText(num2) = "Accept All"
-                    Me.AlarmItemsId(num2) = -1
-                    Me.AlarmItemsState(num2) = 3
+                    Me.AlarmItemsId(num2) = ALARM_STATE_ACCEPT_ALL
+                    Me.AlarmItemsState(num2) = ALARM_STATE_SET_UNACC
                     Me.AlarmItemsDate(num2) = ""
                 End If
             End If
@@ -1994,15 +1994,15 @@ Public Class dbItemArray
 
 
             Dim totalWidth As Integer = LCD_WIDTH - 8
-            Dim dateWidth As Integer = totalWidth * 0.255
+            Dim dateWidth As Integer = totalWidth * ALARMS_DATE_WIDTH
             Dim textWidth As Integer = totalWidth - dateWidth
             ' The list uses eight bands of 596/8 = 74.5 px. Rows are 74-4 = 70 px high at tops 0,
             ' 74, 149, 223 and so on. The date column is 1016*0.255 = 259 px and the text column
             ' 757 px.
-            Dim fullHeight As Double = (((LCD_HEIGHT - 4)) / 8)
+            Dim fullHeight As Double = (((LCD_HEIGHT - 4)) / ALARMS_PER_PAGE)
             Dim childHeight As Integer = (Math.Floor(fullHeight) - 4)
-            If (num2 > 8) Then
-                num2 = 7
+            If (num2 > ALARMS_PER_PAGE) Then
+                num2 = ALARMS_PER_PAGE - 1
             End If
 
             For num = 0 To num2
@@ -2019,12 +2019,12 @@ Public Class dbItemArray
                     ' Rows go to the back in the order they are added, which keeps them in list
                     ' order after the buttons.
                     .SendToBack()
-                    .Title.SetLayout(25, 0, dateWidth, childHeight, StringAlignment.Near, StringAlignment.Center)
-                    .Title.Font = New Font(FontFamily.GenericSansSerif, 16, FontStyle.Regular)
+                    .Title.SetLayout(ALARMS_DATE_OFFSET, 0, dateWidth, childHeight, StringAlignment.Near, StringAlignment.Center)
+                    .Title.Font = New Font(FontFamily.GenericSansSerif, ALARMS_TEXTSIZE_DATE, FontStyle.Regular)
                     .Title.ForeColor = Color.Black
                     .Style = 3
-                    .Value.SetLayout(25 + dateWidth, 0, textWidth, childHeight, StringAlignment.Near, StringAlignment.Center)
-                    .Value.Font = New Font(FontFamily.GenericSansSerif, 24, FontStyle.Regular)
+                    .Value.SetLayout(ALARMS_DATE_OFFSET + dateWidth, 0, textWidth, childHeight, StringAlignment.Near, StringAlignment.Center)
+                    .Value.Font = New Font(FontFamily.GenericSansSerif, ALARMS_TEXTSIZE, FontStyle.Regular)
                 End With
             Next
 
@@ -2079,15 +2079,15 @@ Public Class dbItemArray
     Private Sub btnAlarmUp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         BacklightReset.Invoke("btn alarm up")
         If AlarmListIndex = 0 Then Exit Sub
-        SetAlarmIndex(AlarmListIndex - 8)
+        SetAlarmIndex(AlarmListIndex - ALARMS_PER_PAGE)
     End Sub
 
     Private Sub btnAlarmDown_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         BacklightReset.Invoke("btn alarm down")
         ' Paging moves in steps of 8. With 20 entries the index goes 0, 8, 16 and then stops,
         ' because 16 >= 12. Rows for indexes 20 to 23 are hidden.
-        If (AlarmListIndex >= AlarmItemsText.Length - 8) Then Exit Sub
-        SetAlarmIndex(AlarmListIndex + 8)
+        If (AlarmListIndex >= AlarmItemsText.Length - ALARMS_PER_PAGE) Then Exit Sub
+        SetAlarmIndex(AlarmListIndex + ALARMS_PER_PAGE)
     End Sub
 
     Private Sub btnAlarmExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
