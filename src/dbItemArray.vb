@@ -1831,9 +1831,9 @@ Public Class dbItemArray
             pnlLiveReport.Top = top
         Else
             ' The loop runs from 0 to SCROLL_LINES inclusive, so each click sends 11 WM_VSCROLL
-            ' messages. A wParam of 0 is SB_LINEUP and 1 is SB_LINEDOWN.
+            ' messages.
             For i As Integer = 0 To SCROLL_LINES
-                SendMessageW(txtReport.Handle, WM_VSCROLL, 0, 0)
+                SendMessageW(txtReport.Handle, WM_VSCROLL, SB_LINEUP, 0)
             Next
         End If
         txtReport.ResumeLayout()
@@ -1853,7 +1853,7 @@ Public Class dbItemArray
             pnlLiveReport.Top = top
         Else
             For i As Integer = 0 To SCROLL_LINES
-                SendMessageW(txtReport.Handle, WM_VSCROLL, 1, 0)
+                SendMessageW(txtReport.Handle, WM_VSCROLL, SB_LINEDOWN, 0)
             Next
         End If
         txtReport.ResumeLayout()
