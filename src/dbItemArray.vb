@@ -513,7 +513,6 @@ Public Class dbItemArray
         Dim toggled As Boolean
         Dim nodeStyle, nodeType As XmlNode
         Dim boxColumns, boxRows As Integer
-        Dim BgColumns As Integer
         Dim nodeChild As XmlNode
         Dim listitems() As String = Nothing
         Dim listitemsid() As Integer = Nothing
@@ -527,7 +526,6 @@ Public Class dbItemArray
             Exit Sub
         End If
 
-        BgColumns = 0
         toggled = False
 
         ' take titles based on split/toggle
@@ -1000,8 +998,6 @@ Public Class dbItemArray
         '
         ' Adjust button size from style
         '
-        BgColumns = boxColumns * boxRows
-
         ' On the default 2x4 grid (506x145 cells), a 2x3 span is (506+4)*2-4 = 1016 wide and
         ' (145+4)*3-4 = 443 high. The gaps between the covered cells are absorbed into the item.
         dbItem.Width = ((ColumnWidth + BASE_MARGINS) * boxColumns) - BASE_MARGINS
@@ -1583,7 +1579,7 @@ Public Class dbItemArray
     ''' <summary>
     ''' This returns the first index not equal to -1, or -1 when every entry is unused.
     ''' </summary>
-    Private Function FindFirstUsed(ByRef array() As Integer) As Object
+    Private Function FindFirstUsed(ByRef array() As Integer) As Integer
         Dim i As Integer
         For i = 0 To array.Length - 1
             If array(i) <> -1 Then Return i
@@ -1592,7 +1588,7 @@ Public Class dbItemArray
         Return -1
     End Function
 
-    Private Function FindLastUsed(ByRef array() As Integer) As Object
+    Private Function FindLastUsed(ByRef array() As Integer) As Integer
         Dim i As Integer
         For i = array.Length - 1 To 0 Step -1
             If array(i) <> -1 Then Return i
@@ -1659,8 +1655,8 @@ Public Class dbItemArray
                         Dim toggles As String = ""
                         Dim tlist(Count - 1) As Integer
                         If .IsToggleAccept Then
-                            Dim firstFound As Object
-                            Dim lastFound As Object
+                            Dim firstFound As Integer
+                            Dim lastFound As Integer
                             For j = 0 To Count - 1
                                 tlist(j) = -1
                             Next
@@ -1681,7 +1677,7 @@ Public Class dbItemArray
                             If (firstFound > -1) AndAlso (lastFound > -1) Then
                                 For bitIndex = firstFound To lastFound Step 1
                                     Dim bit = tlist(bitIndex)
-                                    If bit <> -1 Then toggles &= CType(tlist(bitIndex), String) & ","
+                                    If bit <> -1 Then toggles &= bit & ","
                                 Next
                                 ' This drops the trailing comma. It is reached only when at least
                                 ' one bit was found, so toggles is never empty here.
@@ -1694,7 +1690,7 @@ Public Class dbItemArray
                         If Not .LogButtonPress Then
                             s += "nolog=""true"" "
                         End If
-                        s += "id=""" & CType(i + 1, String) & """" & toggles & "/></panel>" + vbCrLf
+                        s += "id=""" & (i + 1) & """" & toggles & "/></panel>" + vbCrLf
                         HostComms.Invoke(s, True)
 
                         Dim backgroundCol As Color = HostPanel.BackColor
@@ -1713,7 +1709,7 @@ Public Class dbItemArray
                         If Not .LogButtonPress Then
                             s += "nolog=""true"" "
                         End If
-                        s += "id=""" & CType(i + 1, String) & """ index=""" & CType(.ListValue, String) & """/></panel>" + vbCrLf
+                        s += "id=""" & (i + 1) & """ index=""" & .ListValue & """/></panel>" + vbCrLf
                         HostComms.Invoke(s, True)
                         .IgnorePress = True
                     ElseIf (.IsReport) Then
@@ -1894,7 +1890,7 @@ Public Class dbItemArray
                 ' and then brings its three buttons to the front, which leaves the buttons at
                 ' indexes 0 to 2.
                 Dim item As dbPanel = DirectCast(AlarmPanel.Controls(count + 3), dbPanel)
-                Dim ty2 As Object = count + AlarmListIndex
+                Dim ty2 As Integer = count + AlarmListIndex
                 If ty2 >= length Then
                     item.Visible = False
                 Else

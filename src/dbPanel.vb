@@ -157,8 +157,8 @@ Public Class dbPanel
         IsToggleActive = False
         IsToggleAccept = False
         ToggleBit = -1
-        ToggleOnBgCol = CType(Globals.TOGGLE_ON_BGCOL, Color)
-        ToggleOnFgCol = CType(Globals.TOGGLE_ON_FGCOL, Color)
+        ToggleOnBgCol = Globals.TOGGLE_ON_BGCOL
+        ToggleOnFgCol = Globals.TOGGLE_ON_FGCOL
         LogButtonPress = True
 
         IsQRCode = False
@@ -182,8 +182,8 @@ Public Class dbPanel
         ListIndex = 0
         ' -1 means no list item has been chosen.
         ListValue = -1
-        ListHighlightBgCol = CType(Globals.LIST_HIGHLIGHT_BG_COL, Color)
-        ListHighlightFgCol = CType(Globals.LIST_HIGHLIGHT_FG_COL, Color)
+        ListHighlightBgCol = Globals.LIST_HIGHLIGHT_BG_COL
+        ListHighlightFgCol = Globals.LIST_HIGHLIGHT_FG_COL
 
         IsAlarm = False
 
@@ -408,7 +408,7 @@ Public Class dbPanel
         ' Row pitch lets the last row end flush with the bottom, with a 4-pixel gap between rows.
         ' For example, Height 116 and 4 per page gives a pitch of 30, an item height of 26 and an
         ' automatic font size of 12.
-        Dim [double] As Double = CDbl(Me.Height + 4) / CDbl(ListCount)
+        Dim [double] As Double = (Me.Height + 4) / ListCount
         ListItemHeight = CInt(Math.Floor([double]) - 4)
         Dim autofontsize As Integer = CInt([double] / 2.5)
         If fontsize = -1 Then fontsize = autofontsize

@@ -101,7 +101,6 @@ Public Class KeyBoard
         End If
 
         ' Display current selection
-        Dim s As String
         Dim b As Button
         Dim x As Integer
         b = CType(sender, Button)
@@ -192,7 +191,6 @@ Public Class KeyBoard
         End If
 
         ' Display current selection
-        Dim s As String
         Dim b As Button
         Dim x As Integer
         b = CType(sender, Button)
@@ -216,8 +214,7 @@ Public Class KeyBoard
                 End If
                 If (optFlags And FLAG_PIN_MODE) > 0 Then
                     For n = 0 To keyNumberArray.Length - 1
-                        Dim code = keyNumberArray(n)
-                        If IsNumeric(code.textUpper) Then
+                        If IsNumeric(keyNumberArray(n).textUpper) Then
                             keyNumberArray(n).button.Enabled = True
                         End If
                     Next
@@ -250,8 +247,7 @@ Public Class KeyBoard
                         okToPrint = False
                     ElseIf x = maxPinSize - 1 Then
                         For n = 0 To keyNumberArray.Length - 1
-                            Dim code = keyNumberArray(n)
-                            If IsNumeric(code.textUpper) Then
+                            If IsNumeric(keyNumberArray(n).textUpper) Then
                                 keyNumberArray(n).button.Enabled = False
                             End If
                         Next

@@ -76,8 +76,6 @@ Public Class pnlScreen
 
 
     Private Sub Panel_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim CurFontD As SizeF
-
         lblInfo.Text += [Assembly].GetExecutingAssembly().GetName().Version.ToString()
 
         'transmission light
@@ -106,7 +104,6 @@ Public Class pnlScreen
         rxLight.BringToFront()
         RxTimer.Interval = 200
 
-        CurFontD = Me.CurrentAutoScaleDimensions
         ' The extra 22 px make room for the status strip below the 1024 x 600 panel area.
         Me.Height += 22
 
@@ -141,7 +138,7 @@ Public Class pnlScreen
         With dbgListBox
             .Left = 0
             ' Starts 4 px down, below the light strip.
-            .Top = 0 + 4
+            .Top = 4
             .Width = LCD_WIDTH
             .Height = LCD_HEIGHT
             .SelectionMode = Windows.Forms.SelectionMode.MultiExtended
@@ -402,7 +399,6 @@ Public Class pnlScreen
                 xmlDoc.LoadXml(xmlString)
                 hashCollection = xmlDoc.GetElementsByTagName("crc")
                 If hashCollection.Count > 0 Then
-                    Dim xmlData As String = xmlDoc.InnerXml
                     Dim x As Integer = xmlString.IndexOf("<crc>")
 
                     ' The hash covers the raw packet text from "<panel" up to, but not including,
