@@ -548,11 +548,11 @@ Public Class dbItemArray
         ' set style
         '
         ' <title>|First|line|of|text</title>
-        Dim instyle = 4
-        Dim listfgdefault = Globals.LIST_NORMAL_BG_COL
-        Dim listbgdefault = Globals.LIST_NORMAL_FG_COL
-        Dim listfghigh = Globals.LIST_HIGHLIGHT_BG_COL
-        Dim listbghigh = Globals.LIST_HIGHLIGHT_FG_COL
+        Dim listItemsPerPage = 4
+        Dim listBgNormal = Globals.LIST_NORMAL_BG_COL
+        Dim listFgNormal = Globals.LIST_NORMAL_FG_COL
+        Dim listBgHighlight = Globals.LIST_HIGHLIGHT_BG_COL
+        Dim listFgHighlight = Globals.LIST_HIGHLIGHT_FG_COL
 
         ' Style 7 (title, value and units) is the default when no id style is given.
         dbItem.Style = 7
@@ -568,9 +568,9 @@ Public Class dbItemArray
         Dim baseTitleSize = fsTitleSmall
         Dim baseValueSize = fsValueSmall
         Dim baseUnitsSize = fsUnitsSmall
-        Dim objectInUse As Integer
+        Dim listFontSize As Integer
 
-        objectInUse = -1
+        listFontSize = -1
 
 #Region "alv"
 
@@ -584,25 +584,25 @@ Public Class dbItemArray
             '
             Dim listinfo = GetStyleByName(styles, "list")
             If (listinfo IsNot Nothing) Then
-                ' The list fields are: row style, normal fg, normal bg, highlight fg, highlight
-                ' bg. Empty fields keep the Globals defaults.
+                ' The list fields are: rows per page, normal bg, normal fg, highlight bg,
+                ' highlight fg. Empty fields keep the Globals defaults.
                 Dim values() As String = listinfo.Split(",")
                 Dim count As Integer
                 'empty string fudging
                 If values.Length > 0 Then
-                    TryParse(values(0), instyle)
+                    TryParse(values(0), listItemsPerPage)
                 End If
                 If (values.Length > 1) AndAlso (values(1).Length > 0) Then
-                    listfgdefault = MakeColour(values(1))
+                    listBgNormal = MakeColour(values(1))
                 End If
                 If (values.Length > 2) AndAlso (values(2).Length > 0) Then
-                    listbgdefault = MakeColour(values(2))
+                    listFgNormal = MakeColour(values(2))
                 End If
                 If (values.Length > 3) AndAlso (values(3).Length > 0) Then
-                    listfghigh = MakeColour(values(3))
+                    listBgHighlight = MakeColour(values(3))
                 End If
                 If (values.Length > 4) AndAlso (values(4).Length > 0) Then
-                    listbghigh = MakeColour(values(4))
+                    listFgHighlight = MakeColour(values(4))
                 End If
                 Dim nodelist As XmlNodeList = nodeItem.SelectNodes("./list")
                 'REDIM for these array's
@@ -847,7 +847,7 @@ Public Class dbItemArray
                                 baseTitleSize = baseTitleSize * 10 + Integer.Parse(rgbs(0).Chars(count))
                             Next
                             ' The title size is also passed to InitList for the list rows.
-                            objectInUse = baseTitleSize
+                            listFontSize = baseTitleSize
                         End If
                         If (InStr(rgbs(0), "b") <> 0) Then
                             fstitle = fstitle Or FontStyle.Bold
@@ -1037,7 +1037,7 @@ Public Class dbItemArray
         ' set title,value,units before list
         If (listitems IsNot Nothing) Then
             ' do this out here to avoid settingvalues which will be over-ridden anyway
-            dbItem.InitList(listitems, listitemsid, instyle, listfgdefault, listbgdefault, listfghigh, listbghigh, objectInUse)
+            dbItem.InitList(listitems, listitemsid, listItemsPerPage, listBgNormal, listFgNormal, listBgHighlight, listFgHighlight, listFontSize)
         End If
 
         If dbItem.Style < TOGGLE_STYLE_START Then
@@ -1876,35 +1876,35 @@ Public Class dbItemArray
 #Region "Alarms Panel"
 
     Private Sub SetAlarmIndex(ByVal idx As Integer)
-        Dim count As Integer
+        Dim row As Integer
         Try
             AlarmListIndex = idx
             Dim length As Integer = AlarmItemsText.Length
-            Dim count2 As Integer = length
+            Dim rowCount As Integer = length
             ' At most eight rows are filled per page. Entries past the list end are hidden.
-            If count2 > ALARMS_PER_PAGE Then
-                count2 = ALARMS_PER_PAGE
+            If rowCount > ALARMS_PER_PAGE Then
+                rowCount = ALARMS_PER_PAGE
             End If
-            For count = 0 To count2 - 1
+            For row = 0 To rowCount - 1
                 ' Rows start at control index 3 because UpdateAlarms pushes each row to the back
                 ' and then brings its three buttons to the front, which leaves the buttons at
                 ' indexes 0 to 2.
-                Dim item As dbPanel = DirectCast(AlarmPanel.Controls(count + 3), dbPanel)
-                Dim ty2 As Integer = count + AlarmListIndex
-                If ty2 >= length Then
+                Dim item As dbPanel = DirectCast(AlarmPanel.Controls(row + 3), dbPanel)
+                Dim alarmIndex As Integer = row + AlarmListIndex
+                If alarmIndex >= length Then
                     item.Visible = False
                 Else
-                    item.Tag = AlarmItemsId(ty2)
+                    item.Tag = AlarmItemsId(alarmIndex)
                     item.Visible = True
-                    item.Title.Text = AlarmItemsDate(ty2)
-                    item.Value.Text = AlarmItemsText(ty2)
+                    item.Title.Text = AlarmItemsDate(alarmIndex)
+                    item.Value.Text = AlarmItemsText(alarmIndex)
                     Dim stateFG As Color
                     ' States 2 and 3 use the unaccepted colour, except the Accept All row (id -1),
                     ' which uses its own colour. State 1 is set, and every other state counts as
                     ' clear.
-                    Select Case AlarmItemsState(ty2)
+                    Select Case AlarmItemsState(alarmIndex)
                         Case ALARM_STATE_UNACC, ALARM_STATE_SET_UNACC
-                            If AlarmItemsId(ty2) = ALARM_STATE_ACCEPT_ALL Then
+                            If AlarmItemsId(alarmIndex) = ALARM_STATE_ACCEPT_ALL Then
                                 stateFG = Globals.ALARM_STATE_ACCEPT_ALL_FGCOL
                             Else
                                 stateFG = Globals.ALARM_STATE_UNACC_FGCOL
@@ -1928,8 +1928,8 @@ Public Class dbItemArray
     Private Sub UpdateAlarms(ByVal nodeItem As XmlNode)
         Try
             Dim alarmnodes As XmlNodeList = nodeItem.SelectNodes("./alarm")
-            Dim num2 As Integer
-            num2 = (alarmnodes.Count - 1)
+            Dim lastIndex As Integer
+            lastIndex = (alarmnodes.Count - 1)
             ' An empty list still shows one row: "No active alarms" with id -1 and state 0, so
             ' clicks on it send nothing.
             If (alarmnodes.Count = 0) Then
@@ -1937,46 +1937,46 @@ Public Class dbItemArray
                 Me.AlarmItemsId = New Integer(0) {-1}
                 Me.AlarmItemsState = New Integer(0) {ALARM_STATE_CLEAR}
                 Me.AlarmItemsDate = New String(0) {""}
-                num2 = 0
+                lastIndex = 0
             Else
-                Me.AlarmItemsText = New String(num2) {}
-                Me.AlarmItemsId = New Integer(num2) {}
-                Me.AlarmItemsState = New Integer(num2) {}
-                Me.AlarmItemsDate = New String(num2) {}
+                Me.AlarmItemsText = New String(lastIndex) {}
+                Me.AlarmItemsId = New Integer(lastIndex) {}
+                Me.AlarmItemsState = New Integer(lastIndex) {}
+                Me.AlarmItemsDate = New String(lastIndex) {}
                 Dim acceptCount = 0
-                For num = 0 To num2
-                    Dim alarmItem As XmlNode = alarmnodes.Item(num)
-                    Me.AlarmItemsText(num) = alarmItem.InnerText
+                For i = 0 To lastIndex
+                    Dim alarmItem As XmlNode = alarmnodes.Item(i)
+                    Me.AlarmItemsText(i) = alarmItem.InnerText
                     ' The id, state and date attributes must be present. A missing one throws, and
                     ' the outer Catch leaves the arrays partly filled and the panel not rebuilt.
                     Dim alarmsValueId As XmlNode = alarmItem.Attributes.GetNamedItem("id")
                     ' An id that fails to parse becomes -1, the same value the Accept All row
                     ' uses.
-                    If Not Globals.TryParse(alarmsValueId.InnerText, Me.AlarmItemsId(num)) Then
-                        Me.AlarmItemsId(num) = -1
+                    If Not Globals.TryParse(alarmsValueId.InnerText, Me.AlarmItemsId(i)) Then
+                        Me.AlarmItemsId(i) = -1
                     End If
                     Dim alarmsValueState As XmlNode = alarmItem.Attributes.GetNamedItem("state")
-                    If Not Globals.TryParse(alarmsValueState.InnerText, Me.AlarmItemsState(num)) Then
-                        Me.AlarmItemsState(num) = ALARM_STATE_CLEAR
+                    If Not Globals.TryParse(alarmsValueState.InnerText, Me.AlarmItemsState(i)) Then
+                        Me.AlarmItemsState(i) = ALARM_STATE_CLEAR
                     End If
-                    If Me.AlarmItemsState(num) = ALARM_STATE_UNACC Or Me.AlarmItemsState(num) = ALARM_STATE_SET_UNACC Then
+                    If Me.AlarmItemsState(i) = ALARM_STATE_UNACC Or Me.AlarmItemsState(i) = ALARM_STATE_SET_UNACC Then
                         acceptCount += 1
                     End If
                     Dim alarmsValueDate As XmlNode = alarmItem.Attributes.GetNamedItem("date")
-                    Me.AlarmItemsDate(num) = alarmsValueDate.InnerText
+                    Me.AlarmItemsDate(i) = alarmsValueDate.InnerText
                 Next
                 ' Accept All is appended only when more than one alarm is in state 2 or 3. It
                 ' takes state 3 so that clicking it sends id -1.
                 If acceptCount > 1 Then
-                    num2 += 1
-                    ReDim Preserve Me.AlarmItemsText(num2)
-                    ReDim Preserve Me.AlarmItemsId(num2)
-                    ReDim Preserve Me.AlarmItemsState(num2)
-                    ReDim Preserve Me.AlarmItemsDate(num2)
-                    Me.AlarmItemsText(num2) = "Accept All"
-                    Me.AlarmItemsId(num2) = ALARM_STATE_ACCEPT_ALL
-                    Me.AlarmItemsState(num2) = ALARM_STATE_SET_UNACC
-                    Me.AlarmItemsDate(num2) = ""
+                    lastIndex += 1
+                    ReDim Preserve Me.AlarmItemsText(lastIndex)
+                    ReDim Preserve Me.AlarmItemsId(lastIndex)
+                    ReDim Preserve Me.AlarmItemsState(lastIndex)
+                    ReDim Preserve Me.AlarmItemsDate(lastIndex)
+                    Me.AlarmItemsText(lastIndex) = "Accept All"
+                    Me.AlarmItemsId(lastIndex) = ALARM_STATE_ACCEPT_ALL
+                    Me.AlarmItemsState(lastIndex) = ALARM_STATE_SET_UNACC
+                    Me.AlarmItemsDate(lastIndex) = ""
                 End If
             End If
             ' Old rows and buttons are removed and disposed before rebuilding, so the +3 index
@@ -1997,21 +1997,21 @@ Public Class dbItemArray
             ' 757 px.
             Dim fullHeight As Double = (((LCD_HEIGHT - 4)) / ALARMS_PER_PAGE)
             Dim childHeight As Integer = (Math.Floor(fullHeight) - 4)
-            If (num2 > ALARMS_PER_PAGE) Then
-                num2 = ALARMS_PER_PAGE - 1
+            If (lastIndex > ALARMS_PER_PAGE) Then
+                lastIndex = ALARMS_PER_PAGE - 1
             End If
 
-            For num = 0 To num2
-                Dim temp As New dbPanel(Me)
-                AlarmPanel.Controls.Add(temp)
-                With temp
+            For i = 0 To lastIndex
+                Dim row As New dbPanel(Me)
+                AlarmPanel.Controls.Add(row)
+                With row
                     .Height = childHeight
                     .Width = totalWidth
                     .Left = 0
-                    .Top = Math.Floor(num * fullHeight)
+                    .Top = Math.Floor(i * fullHeight)
                     .BackColor = Globals.ALARM_STATE_BGCOL
                     .Colour = Globals.ALARM_STATE_BGCOL
-                    .Tag = AlarmItemsId(num)
+                    .Tag = AlarmItemsId(i)
                     ' Rows go to the back in the order they are added, which keeps them in list
                     ' order after the buttons.
                     .SendToBack()

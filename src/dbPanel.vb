@@ -408,16 +408,16 @@ Public Class dbPanel
         ' Row pitch lets the last row end flush with the bottom, with a 4-pixel gap between rows.
         ' For example, Height 116 and 4 per page gives a pitch of 30, an item height of 26 and an
         ' automatic font size of 12.
-        Dim [double] As Double = (Me.Height + 4) / ListCount
-        ListItemHeight = CInt(Math.Floor([double]) - 4)
-        Dim autofontsize As Integer = CInt([double] / 2.5)
+        Dim rowPitch As Double = (Me.Height + 4) / ListCount
+        ListItemHeight = CInt(Math.Floor(rowPitch) - 4)
+        Dim autofontsize As Integer = CInt(rowPitch / 2.5)
         If fontsize = -1 Then fontsize = autofontsize
-        Dim ARROWS_FIT_ON_ONE_COL As Boolean = False
+        Dim fitsOnOnePage As Boolean = False
         ' When every item fits on one page, the rows shrink to the item count but keep the pitch
         ' set by itemsPerPage. No arrows are made, and the labels use the full width.
         If itemsText.Length <= ListCount Then
             ListCount = itemsText.Length
-            ARROWS_FIT_ON_ONE_COL = True
+            fitsOnOnePage = True
         End If
 
         'create the panel containing all the labels
@@ -434,7 +434,7 @@ Public Class dbPanel
 
                 'set up label
                 l.Height = ListItemHeight
-                If ARROWS_FIT_ON_ONE_COL Then
+                If fitsOnOnePage Then
                     l.Width = Me.Width 'full width
                 Else
                     ' This leaves a column that is ListItemHeight wide, plus a 4-pixel gap, for
@@ -449,7 +449,7 @@ Public Class dbPanel
 
                 'set xy pos
                 l.Left = 0
-                l.Top = CInt(Math.Floor(i * [double]))
+                l.Top = CInt(Math.Floor(i * rowPitch))
 
                 l.BackColor = bgNormalCol
                 l.ForeColor = fgNormalCol
@@ -458,7 +458,7 @@ Public Class dbPanel
 
             Next i
 
-            If Not ARROWS_FIT_ON_ONE_COL Then
+            If Not fitsOnOnePage Then
                 'add buttons
                 ListButtonUp = New Button
                 With ListButtonUp

@@ -266,8 +266,8 @@ Public Class KeyBoard
         ' Enable buttons if min/max is satisfied
         Try
             If (optFlags And FLAG_IS_DOUBLE) > 0 Then
-                Dim wNumVal = Double.Parse(kbInputValue.Text)
-                If (optFlags And FLAG_DISALLOW_RESETVALUE) > 0 AndAlso wNumVal = resetValue Then
+                Dim doubleValue = Double.Parse(kbInputValue.Text)
+                If (optFlags And FLAG_DISALLOW_RESETVALUE) > 0 AndAlso doubleValue = resetValue Then
                     Exit Try
                 End If
             ElseIf (optFlags And FLAG_PIN_MODE) > 0 Then ' check pin length not 0 or less than custom length (or max when custom length is 10)
@@ -278,8 +278,8 @@ Public Class KeyBoard
                     Exit Try
                 End If
             Else
-                Dim vLocal = Integer.Parse(kbInputValue.Text)
-                If (optFlags And FLAG_DISALLOW_RESETVALUE) > 0 AndAlso vLocal = resetValue Then
+                Dim intValue = Integer.Parse(kbInputValue.Text)
+                If (optFlags And FLAG_DISALLOW_RESETVALUE) > 0 AndAlso intValue = resetValue Then
                     Exit Try
                 End If
             End If
