@@ -552,7 +552,7 @@ Public Class dbPanel
     ''' <summary>
     ''' Returns percent of max, rounded by CInt. For example, 25% of 86 is 21.5, which rounds to 22.
     ''' </summary>
-    Private Function GetHeight(ByVal percent As Integer, ByVal max As Integer) As Integer
+    Private Function GetLength(ByVal percent As Integer, ByVal max As Integer) As Integer
         Return CInt(percent * max / 100)
     End Function
 
@@ -599,11 +599,11 @@ Public Class dbPanel
             If GaugeVertical Then
                 ' For example, a panel 100 high gives 90 inside the margins and 86 inside the
                 ' frame. A value of 50 then fills 43 pixels, rising from the bottom.
-                length = GetHeight(v, gaugeHeight)
+                length = GetLength(v, gaugeHeight)
                 barTop = gaugeHeight - length
                 e.Graphics.FillRectangle(Brushes.Green, margin + frameWidth, margin + frameWidth + barTop, gaugeWidth, length)
             Else
-                length = GetHeight(v, gaugeWidth)
+                length = GetLength(v, gaugeWidth)
                 e.Graphics.FillRectangle(Brushes.Green, margin + frameWidth, margin + frameWidth, length, gaugeHeight)
             End If
 
